@@ -11,6 +11,17 @@ Public Class NodeSerializer
 
     Private Shared formatter As New BinaryFormatter
 
+    ''' <summary>
+    ''' Keeps the node's place in the tree and the node itself, with its children and view state.
+    ''' </summary>
+    Public Sub New(ByVal node As SurveyTreeNode)
+        path = node.GetIndexPath()
+        stream = New IO.MemoryStream()
+        BO.ContextClass.TrailSerialization = True
+        formatter.Serialize(stream, node)
+        BO.ContextClass.TrailSerialization = False
+    End Sub
+
 #Region "Implementazione Memento"
     Private stream As IO.MemoryStream
     Public Function LoadNode() As SurveyTreeNode
@@ -77,7 +88,9 @@ Public Class NodeSerializer
         q.Enqueue(first)
         While q.Count() > 0
             SurveyTreeNode.IsInitialized = False
-            CType(q.Peek().FindParentNode(), SurveyTreeNode).SyncToModel()
+            If q.Peek().FindParentNode() IsNot Nothing Then
+                CType(q.Peek().FindParentNode(), SurveyTreeNode).SyncToModel()
+            End If
             SurveyTreeNode.IsInitialized = True
             ' Reassigning ImageKey re-applies the icon.
             q.Peek().ImageKey = q.Peek().ImageKey

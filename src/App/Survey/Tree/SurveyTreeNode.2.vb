@@ -5,6 +5,30 @@ Namespace App.Survey.Tree
 Partial Public Class SurveyTreeNode
 
     ''' <summary>
+    ''' Reads back what GetObjectData wrote: with TrailSerialization set, the object, the children
+    ''' and the view state; otherwise the object alone.
+    ''' </summary>
+    Protected Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
+
+        Me.Tag = info.GetValue("BO", GetType(GenericObject))
+
+        If ContextClass.TrailSerialization Then
+
+            For i As Integer = 0 To info.GetInt32("CHILD#")
+                Me.Nodes.Add(CType(info.GetValue("CHILD-" + i.ToString, GetType(SurveyTreeNode)), SurveyTreeNode))
+            Next
+
+            Me.Expanded = info.GetBoolean("Expanded")
+            Me.Text = info.GetString("Text")
+            If info.GetString("Style") <> "" Then Me.Style = Tree.Styles(info.GetString("Style"))
+            Me.ImageKey = info.GetString("Image")
+            Me.SectionNumber = info.GetString("Number")
+
+        End If
+
+    End Sub
+
+    ''' <summary>
     ''' Writes the full node, with children and view state, only when TrailSerialization is set;
     ''' otherwise only the business object is stored.
     ''' </summary>

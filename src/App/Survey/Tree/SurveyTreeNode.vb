@@ -15,6 +15,13 @@ Partial Public Class SurveyTreeNode
 
     Public Shared IsInitialized As Boolean = True
 
+    ''' <summary>
+    ''' The node carries the object in its Tag; the Parameter group node is made with Nothing.
+    ''' </summary>
+    Public Sub New(ByVal obj As GenericObject)
+        Me.Tag = obj
+    End Sub
+
     Public Function GetGenericObject() As GenericObject
         Return CType(Me.Tag, GenericObject)
     End Function
@@ -71,6 +78,9 @@ Partial Public Class SurveyTreeNode
             ' A Nothing object on bInfo means the Parameter group node, so questions and variables
             ' may also be dropped into a variables list.
             Return bInfo.GetGenericObject() Is Nothing OrElse bInfo.GetGenericObject().HasSectionItems
+
+        ElseIf bInfo.GetGenericObject() Is Nothing Then
+            Return False
 
         ElseIf GetObjectType().Equals(GetType(CheckPoint)) Then
             Return bInfo.GetGenericObject().HasSectionItems

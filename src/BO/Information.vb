@@ -1,0 +1,6 @@
+Namespace BO
+<Serializable()>
+Public Class Information
+    Inherits SectionItem
+End Class
+End Namespace

@@ -1,0 +1,7 @@
+Namespace BO
+Public Enum VariableScopes
+    Section
+    Instrument
+    QuestionnaireSet
+End Enum
+End Namespace

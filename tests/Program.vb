@@ -1,0 +1,27 @@
+Imports NUnit.Framework.Api
+Imports NUnit.Framework.Interfaces
+Imports NUnit.Framework.Internal
+
+''' <summary>
+''' Runs the tests of this assembly on the main thread, prints each failure and the closing line
+''' "N passed, N failed", and exits non-zero on a failure.
+''' </summary>
+Module Program
+    Function Main() As Integer
+        Dim runner As New NUnitTestAssemblyRunner(New DefaultTestAssemblyBuilder())
+        runner.Load(GetType(Program).Assembly, New Dictionary(Of String, Object) From {{NUnit.FrameworkPackageSettings.NumberOfTestWorkers, 0}})
+        Dim result As ITestResult = runner.Run(TestListener.NULL, TestFilter.Empty)
+        Report(result)
+        Console.WriteLine("{0} passed, {1} failed", result.PassCount, result.FailCount)
+        Return If(result.FailCount = 0 AndAlso result.PassCount > 0, 0, 1)
+    End Function
+
+    Private Sub Report(ByVal result As ITestResult)
+        If Not result.HasChildren AndAlso result.ResultState.Status = TestStatus.Failed Then
+            Console.WriteLine("FAILED {0}: {1}{2}{3}", result.FullName, result.Message, Environment.NewLine, result.StackTrace)
+        End If
+        For Each child As ITestResult In result.Children
+            Report(child)
+        Next
+    End Sub
+End Module
