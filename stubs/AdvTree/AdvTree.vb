@@ -31,6 +31,7 @@ Public Class AdvTree
     ''' </summary>
     Friend Sub ShowNodes()
         BeginUpdate()
+        KeepExpanded(MyBase.Nodes)
         MyBase.Nodes.Clear()
         For Each node As Node In Nodes
             ShowNode(node, MyBase.Nodes)
@@ -44,17 +45,17 @@ Public Class AdvTree
         For Each child As Node In node.Nodes
             ShowNode(child, node.View.Nodes)
         Next
-        If node.Expanded Then node.View.Expand()
+        If node.ExpandedValue Then node.View.Expand()
     End Sub
 
-    Protected Overrides Sub OnAfterExpand(ByVal e As TreeViewEventArgs)
-        CType(e.Node.Tag, Node).ExpandedValue = True
-        MyBase.OnAfterExpand(e)
-    End Sub
-
-    Protected Overrides Sub OnAfterCollapse(ByVal e As TreeViewEventArgs)
-        CType(e.Node.Tag, Node).ExpandedValue = False
-        MyBase.OnAfterCollapse(e)
+    ''' <summary>
+    ''' Takes over what the user expanded or collapsed in the shown tree.
+    ''' </summary>
+    Private Shared Sub KeepExpanded(ByVal shown As TreeNodeCollection)
+        For Each view As TreeNode In shown
+            CType(view.Tag, Node).ExpandedValue = view.IsExpanded
+            KeepExpanded(view.Nodes)
+        Next
     End Sub
 
     Protected Overrides Sub OnItemDrag(ByVal e As ItemDragEventArgs)

@@ -44,7 +44,7 @@ Public Class Node
 
     Public Property Expanded As Boolean
         Get
-            Return ExpandedValue
+            Return If(View Is Nothing, ExpandedValue, View.IsExpanded)
         End Get
         Set(value As Boolean)
             ExpandedValue = value
