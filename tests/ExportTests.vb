@@ -42,12 +42,18 @@ Public Class ExportTests
     Public Sub GenerateReport_GivesOneRowForAVariableThatTwoQuestionsUse()
         Dim study As BO.Study = NewStudy()
         SectionOf(study, 1).SectionItems.Add(NewQuestion("q1"))
+        SectionOf(study, 0).DataTableName = "TA"
         Open(study)
+        Dim exporter As New QuestionnaireExporter()
 
-        Call New QuestionnaireExporter().GenerateReport(Path.Combine(folder, "report.txt"))
+        exporter.GenerateReport(Path.Combine(folder, "report.txt"))
 
         ' SV, QV, AV, Q1 (twice), Q31, Q4
         Assert.That(Occurrences(File.ReadAllText(Written(Strings.nLA(9148))), Strings.nLA(3892)), [Is].EqualTo(6))
+        ' A section's variable takes the section's table, its scope's level.
+        Dim rows As New Dictionary(Of String, ReportRow)
+        GetType(QuestionnaireExporter).GetMethod("CheckVariable", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(exporter, {SectionOf(study, 0).Variables, rows})
+        Assert.That(rows("AV").AlH, [Is].EqualTo(Strings.nLA(3320) & "TA"))
     End Sub
 
     <Test>
@@ -72,12 +78,12 @@ Public Class ExportTests
     <Test>
     Public Sub GenerateExport_GivesARowForEachQuestion()
         Dim study As BO.Study = NewStudy()
-        SectionOf(study, 1).SectionItems.Add(NewQuestion("q1"))
+        SectionOf(study, 1).SectionItems.Add(NewQuestion("q1", Strings.nLA(3300)))
         Open(study)
 
         Call New QuestionnaireExporter().GenerateExport(Path.Combine(folder, "questions.txt"))
 
-        ' q1, q31, q4 and the second q1; variables are not exported
+        ' q1, q31, q4 and the second q1, a choice question with no table; variables are not exported
         Assert.That(Occurrences(File.ReadAllText(Written(Strings.nLA(9148))), Strings.nLA(5502)), [Is].EqualTo(4))
     End Sub
 

@@ -359,8 +359,8 @@ Public Class StudyXmlExporter
             emptyCell = doc.CreateElement(ResourceLookup.Strings.nLA(11616))
             rowTable.AppendChild(emptyCell)
             rowTable.AppendChild(separator)
-            rowTable.AppendChild(emptyCell)
-            rowTable.AppendChild(emptyCell)
+            rowTable.AppendChild(doc.CreateElement(ResourceLookup.Strings.nLA(11616)))
+            rowTable.AppendChild(doc.CreateElement(ResourceLookup.Strings.nLA(11616)))
             rowTable.AppendChild(CreateFirstHead(1, ResourceLookup.Strings.nLA(11876)))
             ' Sorted by each table's ToString() result, which need not be its Name.
             legalValuesTables.Sort(AddressOf CompareTablesByName)

@@ -113,11 +113,11 @@ Public Class QuestionnaireExporter
 
                 lBaseName = lLVTableVarName
                 ' The base name is tried first. On a clash the suffix counts up from 1 until vlv
-                ' reports the name free. For a 31-character base, suffix 1 gives the first 30
-                ' characters plus "1", and suffix 10 gives the first 29 plus "10", so the name
-                ' stays at 31.
+                ' reports the name free. A base that the suffix would push past 31 characters is
+                ' cut to make room: for a 31-character base, suffix 1 gives the first 30 characters
+                ' plus "1", and suffix 10 gives the first 29 plus "10", so the name stays at 31.
                 While oCollection.vlv(lLVTableVarName)
-                    If lBaseName.Length = 31 Then
+                    If lBaseName.Length + lSuffix.ToString.Length > 31 Then
                         lLVTableVarName = lBaseName.Substring(0, 31 - lSuffix.ToString.Length) & lSuffix.ToString
                     Else
                         lLVTableVarName = lBaseName & lSuffix.ToString
@@ -520,9 +520,9 @@ Public Class QuestionnaireExporter
             ((Not String.IsNullOrEmpty(lQuestion.VariableName) AndAlso Not String.IsNullOrEmpty(lQuestion.VariableName.Trim)) Or (lQuestion.ScreenTemplate.ToLower = ResourceLookup.Strings.nLA(5286))) Then
 
                 If lQuestion.Parent IsNot Nothing Then
-                    ' The scope walk starts from the variable's parent, so the parent's own level
-                    ' is not examined.
-                    GetVarScope(lQuestion.Parent, lSectionName, lQuestionnaireName, lQuestionnaireSetName, ProjectName, lQuestion.VariableScope)
+                    ' The scope walk starts from the variable itself, so its parent's own level is
+                    ' examined.
+                    GetVarScope(lQuestion, lSectionName, lQuestionnaireName, lQuestionnaireSetName, ProjectName, lQuestion.VariableScope)
 
                     InsertTextLine(lQuestion, pCurrentVarCol, ProjectName, lQuestionnaireSetName, lQuestionnaireName, lSectionName)
 
@@ -555,13 +555,15 @@ Public Class QuestionnaireExporter
         If pQuestion.ScreenTemplate.ToLower = ResourceLookup.Strings.nLA(3300).ToLower Then
             lExportFieldItem.Mlm = ""
 
-            ' This table lookup has no empty-name check, so a question with this template must
-            ' name an existing table.
-            For Each lChoiceItem As BO.LegalValueItem In BO.Study.GetLegalValuesByName(pQuestion.LegalValueTable).LegalValues
+            ' As in the report, an empty table name adds no names. A non-empty name must resolve
+            ' through GetLegalValuesByName, because LegalValues is read without a null check.
+            If Not String.IsNullOrEmpty(pQuestion.LegalValueTable) Then
+                For Each lChoiceItem As BO.LegalValueItem In BO.Study.GetLegalValuesByName(pQuestion.LegalValueTable).LegalValues
 
-                lExportFieldItem.Mlm &= pQuestion.VariableName & lChoiceItem.ShortName & ResourceLookup.Strings.nLA(5324)
+                    lExportFieldItem.Mlm &= pQuestion.VariableName & lChoiceItem.ShortName & ResourceLookup.Strings.nLA(5324)
 
-            Next
+                Next
+            End If
 
             If Not String.IsNullOrEmpty(lExportFieldItem.Mlm) Then
                 ' Drops the separator after the last name. The 6 must equal the length of

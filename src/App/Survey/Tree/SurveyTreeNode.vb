@@ -229,6 +229,7 @@ Partial Public Class SurveyTreeNode
                 anynodeChild.PopulateChildNodes()
 
                 Nodes.Add(anynodeChild)
+                anynodeChild.GetGenericObject().SetParent(GetGenericObject())
             Next
 
         ElseIf GetObjectType().Equals(GetType(Question)) Then
