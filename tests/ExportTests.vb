@@ -53,7 +53,7 @@ Public Class ExportTests
         ' A section's variable takes the section's table, its scope's level.
         Dim rows As New Dictionary(Of String, ReportRow)
         GetType(QuestionnaireExporter).GetMethod("CheckVariable", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(exporter, {SectionOf(study, 0).Variables, rows})
-        Assert.That(rows("AV").AlH, [Is].EqualTo(Strings.nLA(3320) & "TA"))
+        Assert.That(rows("AV").DataTableNames, [Is].EqualTo(Strings.nLA(3320) & "TA"))
     End Sub
 
     <Test>

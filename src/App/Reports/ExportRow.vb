@@ -3,17 +3,17 @@ Namespace App.Reports
 ''' One row of the questions export.
 ''' </summary>
 Public Class ExportRow
-    Public Ulw As String
-    Public MlU As String
-    Public UlV As String
-    Public Rlb As String
-    Public Mlm As String
-    Public Gl4 As String
-    Public ClW As String
-    Public llt As String
-    Public zlj As String
-    Public blk As String
-    Public KlR As String
-    Public ulG As String
+    Public QuestionnaireSetName As String
+    Public QuestionnaireName As String
+    Public SectionName As String
+    Public Number As String
+    Public VariableNames As String
+    Public QuestionText As String
+    Public DataType As String
+    Public Range As String
+    Public AllowedValues As String
+    Public Required As String
+    Public VariableScope As String
+    Public DataTableName As String
 End Class
 End Namespace

@@ -225,15 +225,15 @@ Public Class QuestionnaireExporter
                         SetQuestionText(pQuestion, pVarCol.Item(lCurrentVarName), pDataTableName, pQuestionnaireSetName, pQuestionnaireName, pSectionName)
                     Else
                         lNewItem = New ReportRow
-                        lNewItem.AlH = ResourceLookup.Strings.nLA(3320) & pDataTableName
-                        lNewItem.Klh = ResourceLookup.Strings.nLA(3160)
-                        lNewItem.Alo = ""
-                        lNewItem.slO = String.Format(ResourceLookup.Strings.nLA(3330), pQuestionnaireSetName, pQuestionnaireName, pSectionName, pQuestion.Number)
-                        lNewItem.Ll5 = String.Format(ResourceLookup.Strings.nLA(3370), pQuestion.GroupText, pQuestion.MainText, lLVItem.Text)
-                        lNewItem.WlD = ""
-                        lNewItem.KlN = lCurrentVarName
+                        lNewItem.DataTableNames = ResourceLookup.Strings.nLA(3320) & pDataTableName
+                        lNewItem.DataType = ResourceLookup.Strings.nLA(3160)
+                        lNewItem.AllowedValues = ""
+                        lNewItem.Locations = String.Format(ResourceLookup.Strings.nLA(3330), pQuestionnaireSetName, pQuestionnaireName, pSectionName, pQuestion.Number)
+                        lNewItem.QuestionText = String.Format(ResourceLookup.Strings.nLA(3370), pQuestion.GroupText, pQuestion.MainText, lLVItem.Text)
+                        lNewItem.Range = ""
+                        lNewItem.VariableName = lCurrentVarName
 
-                        pVarCol.Add(lNewItem.KlN, lNewItem)
+                        pVarCol.Add(lNewItem.VariableName, lNewItem)
                     End If
                 Next
             End If
@@ -249,15 +249,15 @@ Public Class QuestionnaireExporter
                 SetQuestionText(pQuestion, pVarCol.Item(lCurrentVarName), pDataTableName, pQuestionnaireSetName, pQuestionnaireName, pSectionName)
             Else
                 lNewItem = New ReportRow
-                lNewItem.AlH = ResourceLookup.Strings.nLA(3320) & pDataTableName
-                lNewItem.Klh = ResourceLookup.Strings.nLA(3440)
-                lNewItem.Alo = ""
-                lNewItem.slO = String.Format(ResourceLookup.Strings.nLA(3330), pQuestionnaireSetName, pQuestionnaireName, pSectionName, pQuestion.Number)
-                lNewItem.Ll5 = ResourceLookup.Strings.nLA(3458)
-                lNewItem.WlD = ""
-                lNewItem.KlN = lCurrentVarName
+                lNewItem.DataTableNames = ResourceLookup.Strings.nLA(3320) & pDataTableName
+                lNewItem.DataType = ResourceLookup.Strings.nLA(3440)
+                lNewItem.AllowedValues = ""
+                lNewItem.Locations = String.Format(ResourceLookup.Strings.nLA(3330), pQuestionnaireSetName, pQuestionnaireName, pSectionName, pQuestion.Number)
+                lNewItem.QuestionText = ResourceLookup.Strings.nLA(3458)
+                lNewItem.Range = ""
+                lNewItem.VariableName = lCurrentVarName
 
-                pVarCol.Add(lNewItem.KlN, lNewItem)
+                pVarCol.Add(lNewItem.VariableName, lNewItem)
             End If
 
             lCurrentVarName = pQuestion.VariableName & ResourceLookup.Strings.nLA(3482)
@@ -266,15 +266,15 @@ Public Class QuestionnaireExporter
                 SetQuestionText(pQuestion, pVarCol.Item(lCurrentVarName), pDataTableName, pQuestionnaireSetName, pQuestionnaireName, pSectionName)
             Else
                 lNewItem = New ReportRow
-                lNewItem.AlH = ResourceLookup.Strings.nLA(3320) & pDataTableName
-                lNewItem.Klh = ResourceLookup.Strings.nLA(3440)
-                lNewItem.Alo = ""
-                lNewItem.slO = String.Format(ResourceLookup.Strings.nLA(3330), pQuestionnaireSetName, pQuestionnaireName, pSectionName, pQuestion.Number)
-                lNewItem.Ll5 = ResourceLookup.Strings.nLA(3498)
-                lNewItem.WlD = ""
-                lNewItem.KlN = lCurrentVarName
+                lNewItem.DataTableNames = ResourceLookup.Strings.nLA(3320) & pDataTableName
+                lNewItem.DataType = ResourceLookup.Strings.nLA(3440)
+                lNewItem.AllowedValues = ""
+                lNewItem.Locations = String.Format(ResourceLookup.Strings.nLA(3330), pQuestionnaireSetName, pQuestionnaireName, pSectionName, pQuestion.Number)
+                lNewItem.QuestionText = ResourceLookup.Strings.nLA(3498)
+                lNewItem.Range = ""
+                lNewItem.VariableName = lCurrentVarName
 
-                pVarCol.Add(lNewItem.KlN, lNewItem)
+                pVarCol.Add(lNewItem.VariableName, lNewItem)
             End If
 
             lCurrentVarName = pQuestion.VariableName & ResourceLookup.Strings.nLA(3522)
@@ -283,15 +283,15 @@ Public Class QuestionnaireExporter
                 SetQuestionText(pQuestion, pVarCol.Item(lCurrentVarName), pDataTableName, pQuestionnaireSetName, pQuestionnaireName, pSectionName)
             Else
                 lNewItem = New ReportRow
-                lNewItem.AlH = ResourceLookup.Strings.nLA(3320) & pDataTableName
-                lNewItem.Klh = ResourceLookup.Strings.nLA(3204)
-                lNewItem.Alo = ""
-                lNewItem.slO = String.Format(ResourceLookup.Strings.nLA(3330), pQuestionnaireSetName, pQuestionnaireName, pSectionName, pQuestion.Number)
-                lNewItem.Ll5 = ResourceLookup.Strings.nLA(3532)
-                lNewItem.WlD = ""
-                lNewItem.KlN = lCurrentVarName
+                lNewItem.DataTableNames = ResourceLookup.Strings.nLA(3320) & pDataTableName
+                lNewItem.DataType = ResourceLookup.Strings.nLA(3204)
+                lNewItem.AllowedValues = ""
+                lNewItem.Locations = String.Format(ResourceLookup.Strings.nLA(3330), pQuestionnaireSetName, pQuestionnaireName, pSectionName, pQuestion.Number)
+                lNewItem.QuestionText = ResourceLookup.Strings.nLA(3532)
+                lNewItem.Range = ""
+                lNewItem.VariableName = lCurrentVarName
 
-                pVarCol.Add(lNewItem.KlN, lNewItem)
+                pVarCol.Add(lNewItem.VariableName, lNewItem)
             End If
 
             lCurrentVarName = pQuestion.VariableName & ResourceLookup.Strings.nLA(3550)
@@ -300,15 +300,15 @@ Public Class QuestionnaireExporter
                 SetQuestionText(pQuestion, pVarCol.Item(lCurrentVarName), pDataTableName, pQuestionnaireSetName, pQuestionnaireName, pSectionName)
             Else
                 lNewItem = New ReportRow
-                lNewItem.AlH = ResourceLookup.Strings.nLA(3320) & pDataTableName
-                lNewItem.Klh = ResourceLookup.Strings.nLA(3204)
-                lNewItem.Alo = ""
-                lNewItem.slO = String.Format(ResourceLookup.Strings.nLA(3330), pQuestionnaireSetName, pQuestionnaireName, pSectionName, pQuestion.Number)
-                lNewItem.Ll5 = ResourceLookup.Strings.nLA(3560)
-                lNewItem.WlD = ""
-                lNewItem.KlN = lCurrentVarName
+                lNewItem.DataTableNames = ResourceLookup.Strings.nLA(3320) & pDataTableName
+                lNewItem.DataType = ResourceLookup.Strings.nLA(3204)
+                lNewItem.AllowedValues = ""
+                lNewItem.Locations = String.Format(ResourceLookup.Strings.nLA(3330), pQuestionnaireSetName, pQuestionnaireName, pSectionName, pQuestion.Number)
+                lNewItem.QuestionText = ResourceLookup.Strings.nLA(3560)
+                lNewItem.Range = ""
+                lNewItem.VariableName = lCurrentVarName
 
-                pVarCol.Add(lNewItem.KlN, lNewItem)
+                pVarCol.Add(lNewItem.VariableName, lNewItem)
             End If
 
             lCurrentVarName = pQuestion.VariableName & ResourceLookup.Strings.nLA(3578)
@@ -317,15 +317,15 @@ Public Class QuestionnaireExporter
                 SetQuestionText(pQuestion, pVarCol.Item(lCurrentVarName), pDataTableName, pQuestionnaireSetName, pQuestionnaireName, pSectionName)
             Else
                 lNewItem = New ReportRow
-                lNewItem.AlH = ResourceLookup.Strings.nLA(3320) & pDataTableName
-                lNewItem.Klh = ResourceLookup.Strings.nLA(3440)
-                lNewItem.Alo = ""
-                lNewItem.slO = String.Format(ResourceLookup.Strings.nLA(3330), pQuestionnaireSetName, pQuestionnaireName, pSectionName, pQuestion.Number)
-                lNewItem.Ll5 = ResourceLookup.Strings.nLA(3590)
-                lNewItem.WlD = ""
-                lNewItem.KlN = lCurrentVarName
+                lNewItem.DataTableNames = ResourceLookup.Strings.nLA(3320) & pDataTableName
+                lNewItem.DataType = ResourceLookup.Strings.nLA(3440)
+                lNewItem.AllowedValues = ""
+                lNewItem.Locations = String.Format(ResourceLookup.Strings.nLA(3330), pQuestionnaireSetName, pQuestionnaireName, pSectionName, pQuestion.Number)
+                lNewItem.QuestionText = ResourceLookup.Strings.nLA(3590)
+                lNewItem.Range = ""
+                lNewItem.VariableName = lCurrentVarName
 
-                pVarCol.Add(lNewItem.KlN, lNewItem)
+                pVarCol.Add(lNewItem.VariableName, lNewItem)
             End If
 
             lCurrentVarName = pQuestion.VariableName & ResourceLookup.Strings.nLA(3610)
@@ -334,15 +334,15 @@ Public Class QuestionnaireExporter
                 SetQuestionText(pQuestion, pVarCol.Item(lCurrentVarName), pDataTableName, pQuestionnaireSetName, pQuestionnaireName, pSectionName)
             Else
                 lNewItem = New ReportRow
-                lNewItem.AlH = ResourceLookup.Strings.nLA(3320) & pDataTableName
-                lNewItem.Klh = ResourceLookup.Strings.nLA(3440)
-                lNewItem.Alo = ""
-                lNewItem.slO = String.Format(ResourceLookup.Strings.nLA(3330), pQuestionnaireSetName, pQuestionnaireName, pSectionName, pQuestion.Number)
-                lNewItem.Ll5 = ResourceLookup.Strings.nLA(3622)
-                lNewItem.WlD = ""
-                lNewItem.KlN = lCurrentVarName
+                lNewItem.DataTableNames = ResourceLookup.Strings.nLA(3320) & pDataTableName
+                lNewItem.DataType = ResourceLookup.Strings.nLA(3440)
+                lNewItem.AllowedValues = ""
+                lNewItem.Locations = String.Format(ResourceLookup.Strings.nLA(3330), pQuestionnaireSetName, pQuestionnaireName, pSectionName, pQuestion.Number)
+                lNewItem.QuestionText = ResourceLookup.Strings.nLA(3622)
+                lNewItem.Range = ""
+                lNewItem.VariableName = lCurrentVarName
 
-                pVarCol.Add(lNewItem.KlN, lNewItem)
+                pVarCol.Add(lNewItem.VariableName, lNewItem)
             End If
 
             lCurrentVarName = pQuestion.VariableName & ResourceLookup.Strings.nLA(3642)
@@ -351,15 +351,15 @@ Public Class QuestionnaireExporter
                 SetQuestionText(pQuestion, pVarCol.Item(lCurrentVarName), pDataTableName, pQuestionnaireSetName, pQuestionnaireName, pSectionName)
             Else
                 lNewItem = New ReportRow
-                lNewItem.AlH = ResourceLookup.Strings.nLA(3320) & pDataTableName
-                lNewItem.Klh = ResourceLookup.Strings.nLA(3652)
-                lNewItem.Alo = ""
-                lNewItem.slO = String.Format(ResourceLookup.Strings.nLA(3330), pQuestionnaireSetName, pQuestionnaireName, pSectionName, pQuestion.Number)
-                lNewItem.Ll5 = ResourceLookup.Strings.nLA(3670)
-                lNewItem.WlD = ""
-                lNewItem.KlN = lCurrentVarName
+                lNewItem.DataTableNames = ResourceLookup.Strings.nLA(3320) & pDataTableName
+                lNewItem.DataType = ResourceLookup.Strings.nLA(3652)
+                lNewItem.AllowedValues = ""
+                lNewItem.Locations = String.Format(ResourceLookup.Strings.nLA(3330), pQuestionnaireSetName, pQuestionnaireName, pSectionName, pQuestion.Number)
+                lNewItem.QuestionText = ResourceLookup.Strings.nLA(3670)
+                lNewItem.Range = ""
+                lNewItem.VariableName = lCurrentVarName
 
-                pVarCol.Add(lNewItem.KlN, lNewItem)
+                pVarCol.Add(lNewItem.VariableName, lNewItem)
             End If
 
             Return False
@@ -375,27 +375,27 @@ Public Class QuestionnaireExporter
 
             lNewItem = New ReportRow
 
-            lNewItem.AlH = ResourceLookup.Strings.nLA(3320) & pDataTableName
-            lNewItem.Klh = GetDataType(pQuestion)
-            lNewItem.Alo = GetAllowedValues(BO.Study.GetLegalValuesByName(pQuestion.LegalValueTable))
-            lNewItem.slO = String.Format(ResourceLookup.Strings.nLA(3330), pQuestionnaireSetName, pQuestionnaireName, pSectionName, pQuestion.Number)
-            lNewItem.Ll5 = String.Format(ResourceLookup.Strings.nLA(3688), pQuestion.GroupText, pQuestion.MainText)
+            lNewItem.DataTableNames = ResourceLookup.Strings.nLA(3320) & pDataTableName
+            lNewItem.DataType = GetDataType(pQuestion)
+            lNewItem.AllowedValues = GetAllowedValues(BO.Study.GetLegalValuesByName(pQuestion.LegalValueTable))
+            lNewItem.Locations = String.Format(ResourceLookup.Strings.nLA(3330), pQuestionnaireSetName, pQuestionnaireName, pSectionName, pQuestion.Number)
+            lNewItem.QuestionText = String.Format(ResourceLookup.Strings.nLA(3688), pQuestion.GroupText, pQuestion.MainText)
 
             ' The range text is set only when at least one bound is given. With both bounds empty,
-            ' WlD keeps whatever ReportRow starts with.
+            ' Range keeps whatever ReportRow starts with.
             If Not String.IsNullOrEmpty(pQuestion.AbsoluteMaximum) Or Not String.IsNullOrEmpty(pQuestion.AbsoluteMinimum) Then
                 If String.IsNullOrEmpty(pQuestion.AbsoluteMaximum) Then
-                    lNewItem.WlD = String.Format(ResourceLookup.Strings.nLA(3706), pQuestion.AbsoluteMinimum)
+                    lNewItem.Range = String.Format(ResourceLookup.Strings.nLA(3706), pQuestion.AbsoluteMinimum)
                 ElseIf String.IsNullOrEmpty(pQuestion.AbsoluteMinimum) Then
-                    lNewItem.WlD = String.Format(ResourceLookup.Strings.nLA(3732), pQuestion.AbsoluteMaximum)
+                    lNewItem.Range = String.Format(ResourceLookup.Strings.nLA(3732), pQuestion.AbsoluteMaximum)
                 Else
-                    lNewItem.WlD = String.Format(ResourceLookup.Strings.nLA(3758), pQuestion.AbsoluteMinimum, pQuestion.AbsoluteMaximum)
+                    lNewItem.Range = String.Format(ResourceLookup.Strings.nLA(3758), pQuestion.AbsoluteMinimum, pQuestion.AbsoluteMaximum)
                 End If
             End If
 
-            lNewItem.KlN = pQuestion.VariableName
+            lNewItem.VariableName = pQuestion.VariableName
 
-            pVarCol.Add(lNewItem.KlN, lNewItem)
+            pVarCol.Add(lNewItem.VariableName, lNewItem)
 
             Return True
         End If
@@ -408,9 +408,9 @@ Public Class QuestionnaireExporter
     ''' </summary>
     Private Sub SetQuestionText(ByVal pQuestion As BO.Question, ByVal pCurrentVar As ReportRow, ByVal pDataTableName As String, ByVal pQuestionnaireSetName As String, ByVal pQuestionnaireName As String, ByVal pSectionName As String)
 
-        pCurrentVar.slO &= ResourceLookup.Strings.nLA(3246) & String.Format(ResourceLookup.Strings.nLA(3816), pQuestionnaireSetName, pQuestionnaireName, pSectionName, pQuestion.Number)
+        pCurrentVar.Locations &= ResourceLookup.Strings.nLA(3246) & String.Format(ResourceLookup.Strings.nLA(3816), pQuestionnaireSetName, pQuestionnaireName, pSectionName, pQuestion.Number)
 
-        pCurrentVar.AlH &= ResourceLookup.Strings.nLA(3868) & pDataTableName
+        pCurrentVar.DataTableNames &= ResourceLookup.Strings.nLA(3868) & pDataTableName
     End Sub
 
     ''' <summary>
@@ -433,13 +433,13 @@ Public Class QuestionnaireExporter
 
             ' Placeholders are replaced in this order, so a row value containing the text of a
             ' later placeholder gets replaced as well.
-            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(5110), lQuestionItem.KlN)
-            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(5142), lQuestionItem.Ll5)
-            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(5166), lQuestionItem.Klh)
-            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(5190), lQuestionItem.Alo)
-            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(5218), lQuestionItem.WlD)
-            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(5236), lQuestionItem.slO)
-            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(5260), lQuestionItem.AlH)
+            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(5110), lQuestionItem.VariableName)
+            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(5142), lQuestionItem.QuestionText)
+            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(5166), lQuestionItem.DataType)
+            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(5190), lQuestionItem.AllowedValues)
+            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(5218), lQuestionItem.Range)
+            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(5236), lQuestionItem.Locations)
+            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(5260), lQuestionItem.DataTableNames)
 
             lQWSheetTextBuilder.Append(lCurrentItem)
 
@@ -541,60 +541,60 @@ Public Class QuestionnaireExporter
 
         lExportFieldItem = New ExportRow
 
-        lExportFieldItem.Ulw = pQuestionnaireSetName
-        lExportFieldItem.MlU = pQuestionnaireName
-        lExportFieldItem.UlV = pSectionName
-        lExportFieldItem.Rlb = pQuestion.Number
-        lExportFieldItem.zlj = GetAllowedValues(BO.Study.GetLegalValuesByName(pQuestion.LegalValueTable))
+        lExportFieldItem.QuestionnaireSetName = pQuestionnaireSetName
+        lExportFieldItem.QuestionnaireName = pQuestionnaireName
+        lExportFieldItem.SectionName = pSectionName
+        lExportFieldItem.Number = pQuestion.Number
+        lExportFieldItem.AllowedValues = GetAllowedValues(BO.Study.GetLegalValuesByName(pQuestion.LegalValueTable))
         ' IIf evaluates both lookups and returns Object, hence the ToString.
-        lExportFieldItem.blk = IIf(pQuestion.Required, ResourceLookup.Strings.nLA(5306), ResourceLookup.Strings.nLA(5316)).ToString
-        lExportFieldItem.KlR = [Enum].GetName(GetType(BO.VariableScopes), pQuestion.VariableScope)
-        lExportFieldItem.ulG = pDataTableName
-        lExportFieldItem.Gl4 = String.Format(ResourceLookup.Strings.nLA(3688), pQuestion.GroupText, pQuestion.MainText)
+        lExportFieldItem.Required = IIf(pQuestion.Required, ResourceLookup.Strings.nLA(5306), ResourceLookup.Strings.nLA(5316)).ToString
+        lExportFieldItem.VariableScope = [Enum].GetName(GetType(BO.VariableScopes), pQuestion.VariableScope)
+        lExportFieldItem.DataTableName = pDataTableName
+        lExportFieldItem.QuestionText = String.Format(ResourceLookup.Strings.nLA(3688), pQuestion.GroupText, pQuestion.MainText)
 
         If pQuestion.ScreenTemplate.ToLower = ResourceLookup.Strings.nLA(3300).ToLower Then
-            lExportFieldItem.Mlm = ""
+            lExportFieldItem.VariableNames = ""
 
             ' As in the report, an empty table name adds no names. A non-empty name must resolve
             ' through GetLegalValuesByName, because LegalValues is read without a null check.
             If Not String.IsNullOrEmpty(pQuestion.LegalValueTable) Then
                 For Each lChoiceItem As BO.LegalValueItem In BO.Study.GetLegalValuesByName(pQuestion.LegalValueTable).LegalValues
 
-                    lExportFieldItem.Mlm &= pQuestion.VariableName & lChoiceItem.ShortName & ResourceLookup.Strings.nLA(5324)
+                    lExportFieldItem.VariableNames &= pQuestion.VariableName & lChoiceItem.ShortName & ResourceLookup.Strings.nLA(5324)
 
                 Next
             End If
 
-            If Not String.IsNullOrEmpty(lExportFieldItem.Mlm) Then
+            If Not String.IsNullOrEmpty(lExportFieldItem.VariableNames) Then
                 ' Drops the separator after the last name. The 6 must equal the length of
                 ' nLA(5324).
-                lExportFieldItem.Mlm = lExportFieldItem.Mlm.Remove(lExportFieldItem.Mlm.Length - 6)
+                lExportFieldItem.VariableNames = lExportFieldItem.VariableNames.Remove(lExportFieldItem.VariableNames.Length - 6)
             End If
 
         ElseIf pQuestion.ScreenTemplate.ToLower = ResourceLookup.Strings.nLA(3400).ToLower Then
-            lExportFieldItem.Mlm = pQuestion.VariableName & ResourceLookup.Strings.nLA(5342)
-            lExportFieldItem.Mlm &= pQuestion.VariableName & ResourceLookup.Strings.nLA(5372)
-            lExportFieldItem.Mlm &= pQuestion.VariableName & ResourceLookup.Strings.nLA(5402)
-            lExportFieldItem.Mlm &= pQuestion.VariableName & ResourceLookup.Strings.nLA(5426)
-            lExportFieldItem.Mlm &= pQuestion.VariableName & ResourceLookup.Strings.nLA(5450)
-            lExportFieldItem.Mlm &= pQuestion.VariableName & ResourceLookup.Strings.nLA(5476)
-            lExportFieldItem.Mlm &= pQuestion.VariableName & ResourceLookup.Strings.nLA(3642)
+            lExportFieldItem.VariableNames = pQuestion.VariableName & ResourceLookup.Strings.nLA(5342)
+            lExportFieldItem.VariableNames &= pQuestion.VariableName & ResourceLookup.Strings.nLA(5372)
+            lExportFieldItem.VariableNames &= pQuestion.VariableName & ResourceLookup.Strings.nLA(5402)
+            lExportFieldItem.VariableNames &= pQuestion.VariableName & ResourceLookup.Strings.nLA(5426)
+            lExportFieldItem.VariableNames &= pQuestion.VariableName & ResourceLookup.Strings.nLA(5450)
+            lExportFieldItem.VariableNames &= pQuestion.VariableName & ResourceLookup.Strings.nLA(5476)
+            lExportFieldItem.VariableNames &= pQuestion.VariableName & ResourceLookup.Strings.nLA(3642)
 
         Else
-            lExportFieldItem.Mlm = pQuestion.VariableName
+            lExportFieldItem.VariableNames = pQuestion.VariableName
 
         End If
 
-        lExportFieldItem.ClW = GetDataType(pQuestion)
+        lExportFieldItem.DataType = GetDataType(pQuestion)
 
         ' Same range rule as the report rows: one bound, both bounds, or nothing. With neither
-        ' bound given, llt is left unset.
+        ' bound given, Range is left unset.
         If Not String.IsNullOrEmpty(pQuestion.AbsoluteMaximum) And Not String.IsNullOrEmpty(pQuestion.AbsoluteMinimum) Then
-            lExportFieldItem.llt = String.Format(ResourceLookup.Strings.nLA(3758), pQuestion.AbsoluteMinimum, pQuestion.AbsoluteMaximum)
+            lExportFieldItem.Range = String.Format(ResourceLookup.Strings.nLA(3758), pQuestion.AbsoluteMinimum, pQuestion.AbsoluteMaximum)
         ElseIf String.IsNullOrEmpty(pQuestion.AbsoluteMaximum) And Not String.IsNullOrEmpty(pQuestion.AbsoluteMinimum) Then
-            lExportFieldItem.llt = String.Format(ResourceLookup.Strings.nLA(3706), pQuestion.AbsoluteMinimum)
+            lExportFieldItem.Range = String.Format(ResourceLookup.Strings.nLA(3706), pQuestion.AbsoluteMinimum)
         ElseIf Not String.IsNullOrEmpty(pQuestion.AbsoluteMaximum) And String.IsNullOrEmpty(pQuestion.AbsoluteMinimum) Then
-            lExportFieldItem.llt = String.Format(ResourceLookup.Strings.nLA(3732), pQuestion.AbsoluteMaximum)
+            lExportFieldItem.Range = String.Format(ResourceLookup.Strings.nLA(3732), pQuestion.AbsoluteMaximum)
         End If
 
         pChoicesTextCol.Add(lExportFieldItem)
@@ -617,18 +617,18 @@ Public Class QuestionnaireExporter
 
             lCurrentItem.Append(ResourceLookup.Strings.nLA(5502))
 
-            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(8006), lTableValue.Ulw)
-            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(8046), lTableValue.MlU)
-            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(8080), lTableValue.UlV)
-            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(8102), lTableValue.Rlb)
-            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(8140), lTableValue.Mlm)
-            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(8174), lTableValue.Gl4)
-            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(8200), lTableValue.ClW)
-            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(5218), lTableValue.llt)
-            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(8226), lTableValue.zlj)
-            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(8256), lTableValue.blk)
-            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(8292), lTableValue.KlR)
-            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(8328), lTableValue.ulG)
+            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(8006), lTableValue.QuestionnaireSetName)
+            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(8046), lTableValue.QuestionnaireName)
+            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(8080), lTableValue.SectionName)
+            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(8102), lTableValue.Number)
+            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(8140), lTableValue.VariableNames)
+            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(8174), lTableValue.QuestionText)
+            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(8200), lTableValue.DataType)
+            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(5218), lTableValue.Range)
+            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(8226), lTableValue.AllowedValues)
+            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(8256), lTableValue.Required)
+            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(8292), lTableValue.VariableScope)
+            lCurrentItem = lCurrentItem.Replace(ResourceLookup.Strings.nLA(8328), lTableValue.DataTableName)
 
             lQWSheetChoiceTextBuilder.Append(lCurrentItem)
         Next

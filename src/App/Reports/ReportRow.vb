@@ -3,12 +3,12 @@ Namespace App.Reports
 ''' One row of the variables report.
 ''' </summary>
 Public Class ReportRow
-    Public AlH As String
-    Public Klh As String
-    Public Alo As String
-    Public slO As String
-    Public Ll5 As String
-    Public WlD As String
-    Public KlN As String
+    Public DataTableNames As String
+    Public DataType As String
+    Public AllowedValues As String
+    Public Locations As String
+    Public QuestionText As String
+    Public Range As String
+    Public VariableName As String
 End Class
 End Namespace
