@@ -92,10 +92,10 @@ Public Class QuestionnaireExporter
                 lReturn = lReturn.Substring(0, lReturn.Length - 7)
             End If
         Else
-            lLVTableVarName = CStr(oCollection.SlI(pLVTable))
+            lLVTableVarName = CStr(oCollection.GetTableName(pLVTable))
 
-            ' When SlI gives a non-empty name for the table, that name is used as is and nothing
-            ' new is generated or registered.
+            ' When GetTableName gives a non-empty name for the table, that name is used as is and
+            ' nothing new is generated or registered.
             If String.IsNullOrEmpty(lLVTableVarName) Then
 
                 ' Removes the text of these seven lookups from the table name before using it as a
@@ -112,11 +112,11 @@ Public Class QuestionnaireExporter
                 If String.IsNullOrEmpty(lLVTableVarName) Then lLVTableVarName = ResourceLookup.Strings.nLA(3288)
 
                 lBaseName = lLVTableVarName
-                ' The base name is tried first. On a clash the suffix counts up from 1 until vlv
+                ' The base name is tried first. On a clash the suffix counts up from 1 until HasName
                 ' reports the name free. A base that the suffix would push past 31 characters is
                 ' cut to make room: for a 31-character base, suffix 1 gives the first 30 characters
                 ' plus "1", and suffix 10 gives the first 29 plus "10", so the name stays at 31.
-                While oCollection.vlv(lLVTableVarName)
+                While oCollection.HasName(lLVTableVarName)
                     If lBaseName.Length + lSuffix.ToString.Length > 31 Then
                         lLVTableVarName = lBaseName.Substring(0, 31 - lSuffix.ToString.Length) & lSuffix.ToString
                     Else
@@ -125,7 +125,7 @@ Public Class QuestionnaireExporter
                     lSuffix += 1
                 End While
 
-                oCollection.QlM(pLVTable, lLVTableVarName)
+                oCollection.AddTable(pLVTable, lLVTableVarName)
             End If
 
             lReturn = lLVTableVarName
@@ -741,10 +741,10 @@ Public Class QuestionnaireExporter
         lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(1658), fLanguage)
         lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8484), Me.fUserName)
         lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8508), fPeriod)
-        lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8522), (oCollection.El1() + 1).ToString)
-        lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8544), oCollection.DlT())
-        lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8592), oCollection.qlP())
-        lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8636), oCollection.ol3())
+        lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8522), (oCollection.TableCount() + 1).ToString)
+        lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8544), oCollection.ListNames())
+        lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8592), oCollection.ListNames())
+        lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8636), oCollection.ListNames())
 
         ' Encoding.UTF8 makes StreamWriter write a byte order mark at the start of the file.
         lQWSheetFieldsWriter = New StreamWriter(CurrentExportFile, False, System.Text.Encoding.UTF8)
@@ -758,7 +758,7 @@ Public Class QuestionnaireExporter
         lQWSheetReader.Close()
 
         lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(1658), fLanguage)
-        lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8736), oCollection.el2())
+        lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8736), oCollection.ListNames())
 
         lQWSheetFieldsWriter = New StreamWriter(lExportDir & ResourceLookup.Strings.nLA(8772), False, System.Text.Encoding.UTF8)
         lQWSheetFieldsWriter.Write(lQWSheetContent.ToString)
@@ -779,7 +779,7 @@ Public Class QuestionnaireExporter
         lQWSheetReader.Close()
 
         lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(1658), fLanguage)
-        lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8968), oCollection.JlS())
+        lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8968), oCollection.ListNames())
 
         lQWSheetFieldsWriter = New StreamWriter(lExportDir & ResourceLookup.Strings.nLA(9004), False, System.Text.Encoding.UTF8)
         lQWSheetFieldsWriter.Write(lQWSheetContent.ToString)
@@ -800,7 +800,7 @@ Public Class QuestionnaireExporter
         lQWSheetFieldsWriter.Close()
 
         ' This call runs last, after all the files above have been written.
-        oCollection.Kly(lExportDir, lInstallDir)
+        oCollection.WriteTables(lExportDir, lInstallDir)
 
     End Sub
 
@@ -860,10 +860,10 @@ Public Class QuestionnaireExporter
         lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(1658), fLanguage)
         lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8484), Me.fUserName)
         lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8508), fPeriod)
-        lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8522), (oCollection.El1() + 1).ToString)
-        lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8544), oCollection.DlT())
-        lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8592), oCollection.qlP())
-        lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8636), oCollection.ol3())
+        lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8522), (oCollection.TableCount() + 1).ToString)
+        lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8544), oCollection.ListNames())
+        lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8592), oCollection.ListNames())
+        lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8636), oCollection.ListNames())
 
         lQWSheetFieldsWriter = New StreamWriter(CurrentExportFile, False, System.Text.Encoding.UTF8)
         lQWSheetFieldsWriter.Write(lQWSheetContent.ToString)
@@ -876,7 +876,7 @@ Public Class QuestionnaireExporter
         lQWSheetReader.Close()
 
         lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(1658), fLanguage)
-        lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8736), oCollection.el2())
+        lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8736), oCollection.ListNames())
 
         lQWSheetFieldsWriter = New StreamWriter(lExportDir & ResourceLookup.Strings.nLA(8772), False, System.Text.Encoding.UTF8)
         lQWSheetFieldsWriter.Write(lQWSheetContent.ToString)
@@ -896,7 +896,7 @@ Public Class QuestionnaireExporter
         lQWSheetReader.Close()
 
         lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(1658), fLanguage)
-        lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8968), oCollection.JlS())
+        lQWSheetContent = lQWSheetContent.Replace(ResourceLookup.Strings.nLA(8968), oCollection.ListNames())
 
         lQWSheetFieldsWriter = New StreamWriter(lExportDir & ResourceLookup.Strings.nLA(9004), False, System.Text.Encoding.UTF8)
         lQWSheetFieldsWriter.Write(lQWSheetContent.ToString)
@@ -916,7 +916,7 @@ Public Class QuestionnaireExporter
         lQWSheetFieldsWriter.Flush()
         lQWSheetFieldsWriter.Close()
 
-        oCollection.Kly(lExportDir, lInstallDir)
+        oCollection.WriteTables(lExportDir, lInstallDir)
 
     End Sub
 

@@ -16,7 +16,7 @@ Public Class ReportBuilder
     ''' <summary>
     ''' The name registered for the table, Nothing when it has none.
     ''' </summary>
-    Public Function SlI(ByVal table As BO.LegalValuesTable) As String
+    Public Function GetTableName(ByVal table As BO.LegalValuesTable) As String
         Dim index As Integer = tables.IndexOf(table)
         Return If(index < 0, Nothing, names(index))
     End Function
@@ -24,43 +24,23 @@ Public Class ReportBuilder
     ''' <summary>
     ''' True when a table is already registered under the name.
     ''' </summary>
-    Public Function vlv(ByVal name As String) As Boolean
+    Public Function HasName(ByVal name As String) As Boolean
         Return names.Contains(name)
     End Function
 
-    Public Sub QlM(ByVal table As BO.LegalValuesTable, ByVal name As String)
+    Public Sub AddTable(ByVal table As BO.LegalValuesTable, ByVal name As String)
         tables.Add(table)
         names.Add(name)
     End Sub
 
-    Public Function El1() As Integer
+    Public Function TableCount() As Integer
         Return tables.Count
-    End Function
-
-    Public Function DlT() As String
-        Return ListNames()
-    End Function
-
-    Public Function qlP() As String
-        Return ListNames()
-    End Function
-
-    Public Function ol3() As String
-        Return ListNames()
-    End Function
-
-    Public Function el2() As String
-        Return ListNames()
-    End Function
-
-    Public Function JlS() As String
-        Return ListNames()
     End Function
 
     ''' <summary>
     ''' The registered names, a line each.
     ''' </summary>
-    Private Function ListNames() As String
+    Public Function ListNames() As String
         Return String.Concat(names.Select(Function(name) name & Environment.NewLine))
     End Function
 
@@ -68,7 +48,7 @@ Public Class ReportBuilder
     ''' Writes each registered table's values, text and value a line each, to a file of its
     ''' registered name in the export folder.
     ''' </summary>
-    Public Sub Kly(ByVal exportDir As String, ByVal installDir As String)
+    Public Sub WriteTables(ByVal exportDir As String, ByVal installDir As String)
         For index As Integer = 0 To tables.Count - 1
             File.WriteAllLines(Path.Combine(exportDir, names(index)),
                                tables(index).LegalValues.Select(Function(item) item.Text & vbTab & item.Value.ToString()))
