@@ -10,7 +10,7 @@ Public Class MainForm
     Inherits Form
 
     Private WithEvents StudyTree As New AdvTree With {.Dock = DockStyle.Fill}
-    Private WithEvents SectionsOnlyItem As New ToolStripMenuItem("&Sections only", ImageAssets.ImageResources.LoadBitmap10) With {.CheckOnClick = True}
+    Private WithEvents SectionsOnlyItem As New ToolStripMenuItem("&Sections only", ImageAssets.ImageResources.ord) With {.CheckOnClick = True}
     Private ReadOnly XmlOptions As New List(Of ToolStripMenuItem)
     Private Root As SurveyTreeNode
     Private Memento As TreeViewState.NodeSerializer
@@ -23,10 +23,10 @@ Public Class MainForm
             XmlOptions.Add(New ToolStripMenuItem(optionName) With {.CheckOnClick = True})
         Next
         xmlOptionsMenu.DropDownItems.AddRange(XmlOptions.ToArray())
-        exportMenu.DropDownItems.AddRange({New ToolStripMenuItem("&XML...", ImageAssets.ImageResources.LoadBitmap4, AddressOf ExportXml), xmlOptionsMenu,
+        exportMenu.DropDownItems.AddRange({New ToolStripMenuItem("&XML...", ImageAssets.ImageResources.SaveAsText, AddressOf ExportXml), xmlOptionsMenu,
             New ToolStripMenuItem("&Report...", ImageAssets.ImageResources.Preview, Sub() ExportReport(False)),
-            New ToolStripMenuItem("&Questions...", ImageAssets.ImageResources.LoadBitmap9, Sub() ExportReport(True))})
-        menu.Items.AddRange({New ToolStripMenuItem("&Edit", Nothing, New ToolStripMenuItem("&Undo", ImageAssets.ImageResources.LoadBitmap12, Sub() Undo())),
+            New ToolStripMenuItem("&Questions...", ImageAssets.ImageResources.isql, Sub() ExportReport(True))})
+        menu.Items.AddRange({New ToolStripMenuItem("&Edit", Nothing, New ToolStripMenuItem("&Undo", ImageAssets.ImageResources.cantNext, Sub() Undo())),
             New ToolStripMenuItem("&View", Nothing, SectionsOnlyItem), exportMenu})
         Controls.Add(StudyTree)
         Controls.Add(menu)

@@ -48,7 +48,7 @@ Namespace ImageAssets
         '''<summary>
         '''  Looks up a localized resource of type System.Drawing.Bitmap.
         '''</summary>
-        Friend ReadOnly Property LoadBitmap1() As System.Drawing.Bitmap
+        Friend ReadOnly Property newform() As System.Drawing.Bitmap
             Get
                 Dim obj As Object = ResourceManager.GetObject("newform", resourceCulture)
                 Return CType(obj,System.Drawing.Bitmap)
@@ -58,7 +58,7 @@ Namespace ImageAssets
         '''<summary>
         '''  Looks up a localized resource of type System.Drawing.Bitmap.
         '''</summary>
-        Friend ReadOnly Property LoadBitmap2() As System.Drawing.Bitmap
+        Friend ReadOnly Property databindingoff() As System.Drawing.Bitmap
             Get
                 Dim obj As Object = ResourceManager.GetObject("databindingoff", resourceCulture)
                 Return CType(obj,System.Drawing.Bitmap)
@@ -68,7 +68,7 @@ Namespace ImageAssets
         '''<summary>
         '''  Looks up a localized resource of type System.Drawing.Bitmap.
         '''</summary>
-        Friend ReadOnly Property LoadBitmap3() As System.Drawing.Bitmap
+        Friend ReadOnly Property ExecuteSql() As System.Drawing.Bitmap
             Get
                 Dim obj As Object = ResourceManager.GetObject("ExecuteSql", resourceCulture)
                 Return CType(obj,System.Drawing.Bitmap)
@@ -88,7 +88,7 @@ Namespace ImageAssets
         '''<summary>
         '''  Looks up a localized resource of type System.Drawing.Bitmap.
         '''</summary>
-        Friend ReadOnly Property LoadBitmap4() As System.Drawing.Bitmap
+        Friend ReadOnly Property SaveAsText() As System.Drawing.Bitmap
             Get
                 Dim obj As Object = ResourceManager.GetObject("SaveAsText", resourceCulture)
                 Return CType(obj,System.Drawing.Bitmap)
@@ -98,7 +98,7 @@ Namespace ImageAssets
         '''<summary>
         '''  Looks up a localized resource of type System.Drawing.Bitmap.
         '''</summary>
-        Friend ReadOnly Property LoadBitmap5() As System.Drawing.Bitmap
+        Friend ReadOnly Property help() As System.Drawing.Bitmap
             Get
                 Dim obj As Object = ResourceManager.GetObject("help", resourceCulture)
                 Return CType(obj,System.Drawing.Bitmap)
@@ -108,7 +108,7 @@ Namespace ImageAssets
         '''<summary>
         '''  Looks up a localized resource of type System.Drawing.Bitmap.
         '''</summary>
-        Friend ReadOnly Property LoadBitmap6() As System.Drawing.Bitmap
+        Friend ReadOnly Property fitred() As System.Drawing.Bitmap
             Get
                 Dim obj As Object = ResourceManager.GetObject("fitred", resourceCulture)
                 Return CType(obj,System.Drawing.Bitmap)
@@ -118,7 +118,7 @@ Namespace ImageAssets
         '''<summary>
         '''  Looks up a localized resource of type System.Drawing.Bitmap.
         '''</summary>
-        Friend ReadOnly Property LoadBitmap7() As System.Drawing.Bitmap
+        Friend ReadOnly Property logo() As System.Drawing.Bitmap
             Get
                 Dim obj As Object = ResourceManager.GetObject("logo", resourceCulture)
                 Return CType(obj,System.Drawing.Bitmap)
@@ -148,7 +148,7 @@ Namespace ImageAssets
         '''<summary>
         '''  Looks up a localized resource of type System.Drawing.Bitmap.
         '''</summary>
-        Friend ReadOnly Property LoadBitmap9() As System.Drawing.Bitmap
+        Friend ReadOnly Property isql() As System.Drawing.Bitmap
             Get
                 Dim obj As Object = ResourceManager.GetObject("isql", resourceCulture)
                 Return CType(obj,System.Drawing.Bitmap)
@@ -158,7 +158,7 @@ Namespace ImageAssets
         '''<summary>
         '''  Looks up a localized resource of type System.Drawing.Bitmap.
         '''</summary>
-        Friend ReadOnly Property LoadBitmap10() As System.Drawing.Bitmap
+        Friend ReadOnly Property ord() As System.Drawing.Bitmap
             Get
                 Dim obj As Object = ResourceManager.GetObject("ord", resourceCulture)
                 Return CType(obj,System.Drawing.Bitmap)
@@ -168,7 +168,7 @@ Namespace ImageAssets
         '''<summary>
         '''  Looks up a localized resource of type System.Drawing.Bitmap.
         '''</summary>
-        Friend ReadOnly Property LoadBitmap11() As System.Drawing.Bitmap
+        Friend ReadOnly Property desc() As System.Drawing.Bitmap
             Get
                 Dim obj As Object = ResourceManager.GetObject("desc", resourceCulture)
                 Return CType(obj,System.Drawing.Bitmap)
@@ -178,7 +178,7 @@ Namespace ImageAssets
         '''<summary>
         '''  Looks up a localized resource of type System.Drawing.Bitmap.
         '''</summary>
-        Friend ReadOnly Property LoadBitmap12() As System.Drawing.Bitmap
+        Friend ReadOnly Property cantNext() As System.Drawing.Bitmap
             Get
                 Dim obj As Object = ResourceManager.GetObject("cantNext", resourceCulture)
                 Return CType(obj,System.Drawing.Bitmap)
@@ -188,7 +188,7 @@ Namespace ImageAssets
         '''<summary>
         '''  Looks up a localized resource of type System.Drawing.Bitmap.
         '''</summary>
-        Friend ReadOnly Property LoadBitmap13() As System.Drawing.Bitmap
+        Friend ReadOnly Property ico() As System.Drawing.Bitmap
             Get
                 Dim obj As Object = ResourceManager.GetObject("ico", resourceCulture)
                 Return CType(obj,System.Drawing.Bitmap)
