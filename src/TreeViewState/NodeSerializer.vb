@@ -27,35 +27,35 @@ Public Class NodeSerializer
     Public Function LoadNode() As SurveyTreeNode
         ' Deserializes only on the first call and caches the result, so later calls return the
         ' same node instance; an empty stream yields Nothing.
-        If _struct Is Nothing AndAlso stream.Length > 0 Then
+        If _node Is Nothing AndAlso stream.Length > 0 Then
             stream.Seek(0, IO.SeekOrigin.Begin)
             ' The flag is True only while Deserialize runs.
             BO.ContextClass.TrailSerialization = True
-            _struct = CType(formatter.Deserialize(stream), SurveyTreeNode)
+            _node = CType(formatter.Deserialize(stream), SurveyTreeNode)
             BO.ContextClass.TrailSerialization = False
         End If
 
-        Return _struct
+        Return _node
     End Function
 
-    Private _struct As SurveyTreeNode
-    Private _path As String
-    Private _archive As Boolean
+    Private _node As SurveyTreeNode
+    Private _tag As String
+    Private _isLoaded As Boolean
 
     Public Function GetIsLoaded() As Boolean
-        Return _archive
+        Return _isLoaded
     End Function
 
     Public Sub SetIsLoaded(value As Boolean)
-        _archive = value
+        _isLoaded = value
     End Sub
 
     Public Function GetTag() As String
-        Return _path
+        Return _tag
     End Function
 
     Public Sub SetTag(value As String)
-        _path = value
+        _tag = value
     End Sub
 
     Public Sub SetNodeAtPath(ByRef cur As SurveyTreeNode)
