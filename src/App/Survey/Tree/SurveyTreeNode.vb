@@ -61,41 +61,41 @@ Partial Public Class SurveyTreeNode
     End Function
 
     ''' <summary>
-    ''' bInfo is the candidate parent: this checks whether this node may be placed under bInfo,
-    ''' judged by the type of this node's object.
+    ''' Checks whether this node may be placed under candidateParent, judged by the type of this
+    ''' node's object.
     ''' </summary>
-    Public Function CanAcceptChild(ByVal bInfo As SurveyTreeNode) As Boolean
+    Public Function CanAcceptChild(ByVal candidateParent As SurveyTreeNode) As Boolean
 
-        If bInfo Is Nothing Then
+        If candidateParent Is Nothing Then
             Debug.Print("Nothing to check")
-        ElseIf bInfo.GetGenericObject() Is Nothing Then
+        ElseIf candidateParent.GetGenericObject() Is Nothing Then
             Debug.Print("No Tag")
         Else
-            Debug.Print("Checking for " + bInfo.GetGenericObject().ToString)
+            Debug.Print("Checking for " + candidateParent.GetGenericObject().ToString)
         End If
 
         If GetObjectType().Equals(GetType(Question)) OrElse GetObjectType().Equals(GetType(Variable)) Then
-            ' A Nothing object on bInfo means the Parameter group node, so questions and variables
-            ' may also be dropped into a variables list.
-            Return bInfo.GetGenericObject() Is Nothing OrElse bInfo.GetGenericObject().HasSectionItems
+            ' A Nothing object on candidateParent means the Parameter group node, so questions and
+            ' variables may also be dropped into a variables list.
+            Return candidateParent.GetGenericObject() Is Nothing OrElse candidateParent.GetGenericObject().HasSectionItems
 
-        ElseIf bInfo.GetGenericObject() Is Nothing Then
+        ElseIf candidateParent.GetGenericObject() Is Nothing Then
             Return False
 
         ElseIf GetObjectType().Equals(GetType(CheckPoint)) Then
-            Return bInfo.GetGenericObject().HasSectionItems
+            Return candidateParent.GetGenericObject().HasSectionItems
 
         ElseIf GetObjectType().Equals(GetType(Information)) Then
-            Return bInfo.GetGenericObject().HasSectionItems
+            Return candidateParent.GetGenericObject().HasSectionItems
 
         ElseIf GetObjectType().Equals(GetType(Section)) Then
-            Return bInfo.GetObjectType().Equals(GetType(Questionnaire))
+            Return candidateParent.GetObjectType().Equals(GetType(Questionnaire))
 
         ElseIf GetObjectType().Equals(GetType(Questionnaire)) Then
-            Return bInfo.GetObjectType().Equals(GetType(QuestionnaireSet))
+            Return candidateParent.GetObjectType().Equals(GetType(QuestionnaireSet))
 
         ElseIf GetObjectType().Equals(GetType(QuestionnaireSet)) Then
-            Return bInfo.GetObjectType().Equals(GetType(Study))
+            Return candidateParent.GetObjectType().Equals(GetType(Study))
 
         Else
             Return False
@@ -131,40 +131,40 @@ Partial Public Class SurveyTreeNode
         Text = GetGenericObject().ToString()
 
         Dim cnt As Integer = 0
-        Dim anynodeChild As SurveyTreeNode
+        Dim childNode As SurveyTreeNode
 
         ' The Parameter group is added first, so it is always child 0. SyncToModel relies on that
         ' when it reads Nodes(0) and starts section items at index 1.
         If GetGenericObject().HasVariables Then
             ' The group node carries no object; GetObjectType must not be called on it, since its
             ' Tag is Nothing.
-            anynodeChild = New SurveyTreeNode(Nothing)
-            anynodeChild.Text = "Parameter"
-            anynodeChild.Style = Tree.Styles("Parameter")
-            anynodeChild.ImageKey = "Parameter"
+            childNode = New SurveyTreeNode(Nothing)
+            childNode.Text = "Parameter"
+            childNode.Style = Tree.Styles("Parameter")
+            childNode.ImageKey = "Parameter"
 
             For Each var As Variable In GetGenericObject().Variables
                 Dim chld As New SurveyTreeNode(var)
                 chld.Text = var.ToString
                 chld.Style = Tree.Styles("VariableNode")
                 chld.ImageKey = "Variable"
-                anynodeChild.Nodes.Add(chld)
+                childNode.Nodes.Add(chld)
             Next
 
-            anynodeChild.Nodes.Sort()
-            Me.Nodes.Add(anynodeChild)
+            childNode.Nodes.Sort()
+            Me.Nodes.Add(childNode)
         End If
 
         If GetObjectType().Equals(GetType(Study)) Then
 
             Me.ImageKey = "Study"
 
-            For Each Questionnairset As QuestionnaireSet In CType(GetGenericObject(), Study).QuestionnarieSets
+            For Each questionnaireSet As QuestionnaireSet In CType(GetGenericObject(), Study).QuestionnarieSets
 
-                anynodeChild = New SurveyTreeNode(Questionnairset)
-                anynodeChild.PopulateChildNodes()
-                Nodes.Add(anynodeChild)
-                anynodeChild.GetGenericObject().SetParent(GetGenericObject())
+                childNode = New SurveyTreeNode(questionnaireSet)
+                childNode.PopulateChildNodes()
+                Nodes.Add(childNode)
+                childNode.GetGenericObject().SetParent(GetGenericObject())
 
             Next
 
@@ -172,12 +172,12 @@ Partial Public Class SurveyTreeNode
 
             Me.ImageKey = "QuestionnaireSet"
 
-            For Each Questionset As Questionnaire In CType(GetGenericObject(), QuestionnaireSet).Questionnaires
+            For Each questionnaire As Questionnaire In CType(GetGenericObject(), QuestionnaireSet).Questionnaires
 
-                anynodeChild = New SurveyTreeNode(Questionset)
-                anynodeChild.PopulateChildNodes()
-                Nodes.Add(anynodeChild)
-                anynodeChild.GetGenericObject().SetParent(GetGenericObject())
+                childNode = New SurveyTreeNode(questionnaire)
+                childNode.PopulateChildNodes()
+                Nodes.Add(childNode)
+                childNode.GetGenericObject().SetParent(GetGenericObject())
 
             Next
 
@@ -191,10 +191,10 @@ Partial Public Class SurveyTreeNode
 
             For Each Section As Section In CType(GetGenericObject(), Questionnaire).Sections
 
-                anynodeChild = New SurveyTreeNode(Section)
-                anynodeChild.PopulateChildNodes()
-                Nodes.Add(anynodeChild)
-                anynodeChild.GetGenericObject().SetParent(GetGenericObject())
+                childNode = New SurveyTreeNode(Section)
+                childNode.PopulateChildNodes()
+                Nodes.Add(childNode)
+                childNode.GetGenericObject().SetParent(GetGenericObject())
 
             Next
 
@@ -205,13 +205,13 @@ Partial Public Class SurveyTreeNode
             For Each SectionItem As SectionItem In CType(GetGenericObject(), Section).SectionItems
 
                 cnt += 1
-                anynodeChild = New SurveyTreeNode(SectionItem)
+                childNode = New SurveyTreeNode(SectionItem)
                 ' Items directly under a section are numbered from 1: "1", "2", "3".
-                anynodeChild.SectionNumber = cnt.ToString
-                anynodeChild.PopulateChildNodes()
+                childNode.SectionNumber = cnt.ToString
+                childNode.PopulateChildNodes()
 
-                Nodes.Add(anynodeChild)
-                anynodeChild.GetGenericObject().SetParent(GetGenericObject())
+                Nodes.Add(childNode)
+                childNode.GetGenericObject().SetParent(GetGenericObject())
 
             Next
 
@@ -222,14 +222,14 @@ Partial Public Class SurveyTreeNode
             For Each SectionItem As SectionItem In CType(GetGenericObject(), CheckPoint).SectionItems
 
                 cnt += 1
-                anynodeChild = New SurveyTreeNode(SectionItem)
+                childNode = New SurveyTreeNode(SectionItem)
                 ' Items inside a checkpoint get the checkpoint's number as a prefix, e.g. "3:1",
                 ' "3:2" under item "3".
-                anynodeChild.SectionNumber = String.Format("{0}:{1}", SectionNumber, cnt)
-                anynodeChild.PopulateChildNodes()
+                childNode.SectionNumber = String.Format("{0}:{1}", SectionNumber, cnt)
+                childNode.PopulateChildNodes()
 
-                Nodes.Add(anynodeChild)
-                anynodeChild.GetGenericObject().SetParent(GetGenericObject())
+                Nodes.Add(childNode)
+                childNode.GetGenericObject().SetParent(GetGenericObject())
             Next
 
         ElseIf GetObjectType().Equals(GetType(Question)) Then
@@ -255,18 +255,18 @@ Partial Public Class SurveyTreeNode
         End If
         Text = GetGenericObject().ToString()
 
-        Dim anynodeChild As SurveyTreeNode
+        Dim childNode As SurveyTreeNode
 
         If GetObjectType().Equals(GetType(Study)) Then
 
             Me.ImageKey = "Study"
 
-            For Each Questionnairset As QuestionnaireSet In CType(GetGenericObject(), Study).QuestionnarieSets
+            For Each questionnaireSet As QuestionnaireSet In CType(GetGenericObject(), Study).QuestionnarieSets
 
-                anynodeChild = New SurveyTreeNode(Questionnairset)
-                anynodeChild.RefreshAppearance()
-                Me.Nodes.Add(anynodeChild)
-                anynodeChild.GetGenericObject().SetParent(GetGenericObject())
+                childNode = New SurveyTreeNode(questionnaireSet)
+                childNode.RefreshAppearance()
+                Me.Nodes.Add(childNode)
+                childNode.GetGenericObject().SetParent(GetGenericObject())
 
             Next
 
@@ -274,11 +274,11 @@ Partial Public Class SurveyTreeNode
 
             Me.ImageKey = "QuestionnaireSet"
 
-            For Each Questionnair As Questionnaire In CType(GetGenericObject(), QuestionnaireSet).Questionnaires
-                anynodeChild = New SurveyTreeNode(Questionnair)
-                anynodeChild.RefreshAppearance()
-                Me.Nodes.Add(anynodeChild)
-                anynodeChild.GetGenericObject().SetParent(GetGenericObject())
+            For Each questionnaire As Questionnaire In CType(GetGenericObject(), QuestionnaireSet).Questionnaires
+                childNode = New SurveyTreeNode(questionnaire)
+                childNode.RefreshAppearance()
+                Me.Nodes.Add(childNode)
+                childNode.GetGenericObject().SetParent(GetGenericObject())
             Next
 
         ElseIf GetObjectType().Equals(GetType(Questionnaire)) Then
@@ -290,10 +290,10 @@ Partial Public Class SurveyTreeNode
             End If
 
             For Each Section As Section In CType(GetGenericObject(), Questionnaire).Sections
-                anynodeChild = New SurveyTreeNode(Section)
-                anynodeChild.RefreshAppearance()
-                Me.Nodes.Add(anynodeChild)
-                anynodeChild.GetGenericObject().SetParent(GetGenericObject())
+                childNode = New SurveyTreeNode(Section)
+                childNode.RefreshAppearance()
+                Me.Nodes.Add(childNode)
+                childNode.GetGenericObject().SetParent(GetGenericObject())
             Next
 
         ElseIf GetObjectType().Equals(GetType(Section)) Then
@@ -378,10 +378,10 @@ Partial Public Class SurveyTreeNode
 
             CType(GetGenericObject(), Questionnaire).Sections.Clear()
 
-            Dim FdNodeCnt As Integer = Nodes.Count - 1
+            Dim EndIndex As Integer = Nodes.Count - 1
             ' Starts at 1, so child 0 is never added as a section; it is taken to be the Parameter
             ' group.
-            For NodeIndex As Integer = 1 To FdNodeCnt
+            For NodeIndex As Integer = 1 To EndIndex
                 CType(GetGenericObject(), Questionnaire).Sections.Add(CType(Nodes(NodeIndex).Tag, Section))
                 CType(Nodes(NodeIndex).Tag, Section).SetParent(GetGenericObject())
             Next
@@ -390,8 +390,8 @@ Partial Public Class SurveyTreeNode
 
             CType(GetGenericObject(), QuestionnaireSet).Questionnaires.Clear()
 
-            Dim cnt As Integer = Nodes.Count - 1
-            For j As Integer = 1 To cnt
+            Dim EndIndex As Integer = Nodes.Count - 1
+            For j As Integer = 1 To EndIndex
                 CType(GetGenericObject(), QuestionnaireSet).Questionnaires.Add(CType(Nodes(j).Tag, Questionnaire))
                 CType(Nodes(j).Tag, Questionnaire).SetParent(GetGenericObject())
             Next
@@ -400,9 +400,9 @@ Partial Public Class SurveyTreeNode
 
             CType(GetGenericObject(), Study).QuestionnarieSets.Clear()
 
-            Dim Cnt As Integer = Nodes.Count - 1
+            Dim EndIndex As Integer = Nodes.Count - 1
             ' Study children are read from index 0, with no group node skipped.
-            For i As Integer = 0 To Cnt
+            For i As Integer = 0 To EndIndex
                 CType(GetGenericObject(), Study).QuestionnarieSets.Add(CType(Nodes(i).Tag, QuestionnaireSet))
                 CType(Nodes(i).Tag, QuestionnaireSet).SetParent(GetGenericObject())
             Next
