@@ -708,7 +708,7 @@ Public Class StudyXmlExporter
             Case ResourceLookup.Strings.nLA(12246)
                 rowTableVars.AppendChild(CreateIndentCell())
                 ' Span 10, half the width that NewParagraph uses.
-                rowTableVars.AppendChild(CreateCell(ResourceLookup.Strings.nLA(9770), "", "", "", (10).ToString()))
+                rowTableVars.AppendChild(CreateCell(ResourceLookup.Strings.nLA(9770), "", "", "", "10"))
             Case ResourceLookup.Strings.nLA(11938)
                 rowTableVars.AppendChild(CreateIndentCell())
                 rowTableVars.AppendChild(NewParagraph())
@@ -751,8 +751,8 @@ Public Class StudyXmlExporter
                 Dim rowsAttr As System.Xml.XmlAttribute = doc.CreateAttribute(ResourceLookup.Strings.nLA(12632))
                 Dim colsAttr As System.Xml.XmlAttribute = doc.CreateAttribute(ResourceLookup.Strings.nLA(12644))
                 ' Fixed at 5 rows by 50 columns for every question.
-                rowsAttr.Value = (5).ToString()
-                colsAttr.Value = (50).ToString()
+                rowsAttr.Value = "5"
+                colsAttr.Value = "50"
                 textArea.Attributes.Append(rowsAttr)
                 textArea.Attributes.Append(colsAttr)
                 textArea.InnerText = ResourceLookup.Strings.nLA(3294)
@@ -855,7 +855,7 @@ Public Class StudyXmlExporter
     ''' A span-20 cell of the same kind as the span-10 field in ExploreVariable.
     ''' </summary>
     Private Shared Function NewParagraph() As System.Xml.XmlElement
-        Return CreateCell(ResourceLookup.Strings.nLA(9770), "", "", "", (20).ToString())
+        Return CreateCell(ResourceLookup.Strings.nLA(9770), "", "", "", "20")
     End Function
 
     ''' <summary>

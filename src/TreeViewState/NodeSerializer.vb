@@ -89,7 +89,7 @@ Public Class NodeSerializer
         While q.Count() > 0
             SurveyTreeNode.IsInitialized = False
             If q.Peek().FindParentNode() IsNot Nothing Then
-                CType(q.Peek().FindParentNode(), SurveyTreeNode).SyncToModel()
+                q.Peek().FindParentNode().SyncToModel()
             End If
             SurveyTreeNode.IsInitialized = True
             ' Reassigning ImageKey re-applies the icon.

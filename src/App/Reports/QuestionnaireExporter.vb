@@ -92,7 +92,7 @@ Public Class QuestionnaireExporter
                 lReturn = lReturn.Substring(0, lReturn.Length - 7)
             End If
         Else
-            lLVTableVarName = CStr(oCollection.GetTableName(pLVTable))
+            lLVTableVarName = oCollection.GetTableName(pLVTable)
 
             ' When GetTableName gives a non-empty name for the table, that name is used as is and
             ' nothing new is generated or registered.
@@ -546,8 +546,7 @@ Public Class QuestionnaireExporter
         lExportFieldItem.SectionName = pSectionName
         lExportFieldItem.Number = pQuestion.Number
         lExportFieldItem.AllowedValues = GetAllowedValues(BO.Study.GetLegalValuesByName(pQuestion.LegalValueTable))
-        ' IIf evaluates both lookups and returns Object, hence the ToString.
-        lExportFieldItem.Required = IIf(pQuestion.Required, ResourceLookup.Strings.nLA(5306), ResourceLookup.Strings.nLA(5316)).ToString
+        lExportFieldItem.Required = If(pQuestion.Required, ResourceLookup.Strings.nLA(5306), ResourceLookup.Strings.nLA(5316))
         lExportFieldItem.VariableScope = [Enum].GetName(GetType(BO.VariableScopes), pQuestion.VariableScope)
         lExportFieldItem.DataTableName = pDataTableName
         lExportFieldItem.QuestionText = String.Format(ResourceLookup.Strings.nLA(3688), pQuestion.GroupText, pQuestion.MainText)

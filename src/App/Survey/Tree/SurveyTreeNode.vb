@@ -354,7 +354,7 @@ Partial Public Class SurveyTreeNode
             GetGenericObject().SectionItems.Clear()
 
             ' Skips child 0 when it is the Parameter group.
-            Dim StartIndex As Integer = CInt(IIf(GetGenericObject().HasVariables, 1, 0))
+            Dim StartIndex As Integer = If(GetGenericObject().HasVariables, 1, 0)
 
             Dim EndIndex As Integer
             EndIndex = Nodes.Count - 1
@@ -368,7 +368,7 @@ Partial Public Class SurveyTreeNode
                 ElseIf Nodes(Index).Tag.GetType.Equals(GetType(Variable)) Then
                     ' A variable dropped among section items is stored in the model as a question,
                     ' while the node keeps the Variable as its Tag.
-                    GetGenericObject().SectionItems.Add(CType(CType(Nodes(Index).Tag, Variable).ToQuestion, SectionItem))
+                    GetGenericObject().SectionItems.Add(CType(Nodes(Index).Tag, Variable).ToQuestion)
                     CType(Nodes(Index).Tag, Variable).SetParent(GetGenericObject())
                 End If
 
