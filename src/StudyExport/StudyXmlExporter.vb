@@ -293,8 +293,8 @@ Public Class StudyXmlExporter
         attr.Value = ResourceLookup.Strings.nLA(11468)
         contentNode.Attributes.Append(attr)
         bodyNode.AppendChild(contentNode)
-        ' Resets indentation so that unbalanced StartLogic/EndLogic calls in one export cannot
-        ' shift the next one.
+        ' Resets indentation so that unbalanced IncreaseIndent/DecreaseIndent calls in one export
+        ' cannot shift the next one.
         TAB = New System.Text.StringBuilder("")
         Return contentNode
     End Function
@@ -371,7 +371,7 @@ Public Class StudyXmlExporter
                 Dim headCell As System.Xml.XmlElement = doc.CreateElement(ResourceLookup.Strings.nLA(11578))
                 ' Appendix rows are ordered by Text. The inline option lists in ExploreVariable
                 ' keep the table's own order.
-                Dim legalValues As List(Of BO.LegalValueItem) = GetSyntaxLegalValuesTab(legalValTable, AddressOf CompareItemsByText)
+                Dim legalValues As List(Of BO.LegalValueItem) = GetSortedLegalValues(legalValTable, AddressOf CompareItemsByText)
                 tableAttr.Value = ResourceLookup.Strings.nLA(11932)
                 valuesTable.Attributes.Append(tableAttr)
                 rowTable.AppendChild(CreateFirstHead(3, legalValTable.Name))
@@ -406,7 +406,7 @@ Public Class StudyXmlExporter
     ''' <summary>
     ''' Copies into a new list so that sorting does not reorder the table's own LegalValues.
     ''' </summary>
-    Private Shared Function GetSyntaxLegalValuesTab(ByVal legalValTable As BO.LegalValuesTable, ByVal sort As Comparison(Of BO.LegalValueItem)) As List(Of BO.LegalValueItem)
+    Private Shared Function GetSortedLegalValues(ByVal legalValTable As BO.LegalValuesTable, ByVal sort As Comparison(Of BO.LegalValueItem)) As List(Of BO.LegalValueItem)
         Dim legalValuesSingleTab As List(Of BO.LegalValueItem) = New List(Of BO.LegalValueItem)
         For Each legalvalue As BO.LegalValueItem In legalValTable.LegalValues
             legalValuesSingleTab.Add(legalvalue)
@@ -417,12 +417,12 @@ Public Class StudyXmlExporter
 
     ''' <summary>
     ''' Each name becomes three nodes: an indent cell at the current depth, the formatted name and
-    ''' an empty element. StartLogic runs first, so the names sit one level deeper than the caller's
-    ''' heading.
+    ''' an empty element. IncreaseIndent runs first, so the names sit one level deeper than the
+    ''' caller's heading.
     ''' </summary>
     Private Shared Function CreateHead(ByVal variables As List(Of BO.Variable)) As System.Xml.XmlElement
         Dim secHead As System.Xml.XmlElement = doc.CreateElement(ResourceLookup.Strings.nLA(11558))
-        StartLogic()
+        IncreaseIndent()
         For Each variable As BO.Variable In variables
             Dim head As System.Xml.XmlElement = doc.CreateElement(ResourceLookup.Strings.nLA(11616))
             Dim cellVariableValue As System.Xml.XmlElement = doc.CreateElement(ResourceLookup.Strings.nLA(11558))
@@ -431,7 +431,7 @@ Public Class StudyXmlExporter
             secHead.AppendChild(cellVariableValue)
             secHead.AppendChild(head)
         Next
-        EndLogic()
+        DecreaseIndent()
         Return secHead
     End Function
 
@@ -440,7 +440,7 @@ Public Class StudyXmlExporter
     ''' </summary>
     Private Shared Function CreateHead(ByVal variables As List(Of String)) As System.Xml.XmlElement
         Dim secHead As System.Xml.XmlElement = doc.CreateElement(ResourceLookup.Strings.nLA(11558))
-        StartLogic()
+        IncreaseIndent()
         For Each variable As String In variables
             Dim head As System.Xml.XmlElement = doc.CreateElement(ResourceLookup.Strings.nLA(11616))
             Dim cellVariableValue As System.Xml.XmlElement = doc.CreateElement(ResourceLookup.Strings.nLA(11558))
@@ -449,7 +449,7 @@ Public Class StudyXmlExporter
             secHead.AppendChild(cellVariableValue)
             secHead.AppendChild(head)
         Next
-        EndLogic()
+        DecreaseIndent()
         Return secHead
     End Function
 
@@ -465,13 +465,13 @@ Public Class StudyXmlExporter
         ' under each one level deeper. CreateFirstHead turns these levels into font sizes 6 down
         ' to 2.
         rowTableHead.AppendChild(CreateFirstHead(1, study.Name))
-        StartLogic()
+        IncreaseIndent()
         For Each questionnaireSet As BO.QuestionnaireSet In study.QuestionnarieSets
             Dim cellVariables As System.Xml.XmlElement = doc.CreateElement(ResourceLookup.Strings.nLA(11616))
             rowTableHead.AppendChild(ExploreQuestionnaireSet(questionnaireSet))
             rowTableHead.AppendChild(cellVariables)
         Next
-        EndLogic()
+        DecreaseIndent()
         Return rowTableHead
     End Function
 
@@ -486,29 +486,29 @@ Public Class StudyXmlExporter
         ' HasVariables or withVariables is False.
         Dim hasVariables As Boolean = questionnaireSet.HasVariables And withVariables And questionnaireSet.Variables.Count > 0
         If hasVariables Then
-            StartLogic()
+            IncreaseIndent()
             rowTableVars.AppendChild(CreateIndentCell())
             rowTableVars.AppendChild(CreateFirstHead(3, ResourceLookup.Strings.nLA(12012)))
             rowTableVars.AppendChild(CreateHead(questionnaireSet.Variables))
-            EndLogic()
+            DecreaseIndent()
         End If
         ' Shown whether or not withVariables is set, and requires InitializeHeaders to have run.
         If addVarGoTo Then
-            StartLogic()
+            IncreaseIndent()
             rowTableVars.AppendChild(CreateIndentCell())
             rowTableVars.AppendChild(CreateFirstHead(3, ResourceLookup.Strings.nLA(12052)))
             rowTableVars.AppendChild(CreateHead(CheckpointLogic))
-            EndLogic()
+            DecreaseIndent()
         End If
-        ' The indent cell above was taken before this StartLogic. The set heading therefore stays
-        ' at the set's depth while its questionnaires go one level deeper.
-        StartLogic()
+        ' The indent cell above was taken before this IncreaseIndent. The set heading therefore
+        ' stays at the set's depth while its questionnaires go one level deeper.
+        IncreaseIndent()
         For Each questionnaire As BO.Questionnaire In questionnaireSet.Questionnaires
             Dim cellVar As System.Xml.XmlElement = doc.CreateElement(ResourceLookup.Strings.nLA(11608))
             rowTableVars.AppendChild(cellVar)
             rowTableVars.AppendChild(ExploreQuestionnaire(questionnaire))
         Next
-        EndLogic()
+        DecreaseIndent()
         Return rowTableVars
     End Function
 
@@ -521,24 +521,24 @@ Public Class StudyXmlExporter
         rowTableVars.AppendChild(CreateFirstHead(3, questionnaire.Name))
         ' And evaluates every operand, so Variables must not be Nothing here either.
         If questionnaire.HasVariables And withVariables And questionnaire.Variables.Count > 0 Then
-            StartLogic()
+            IncreaseIndent()
             rowTableVars.AppendChild(CreateIndentCell())
             rowTableVars.AppendChild(CreateFirstHead(4, ResourceLookup.Strings.nLA(12012)))
             rowTableVars.AppendChild(CreateHead(questionnaire.Variables))
-            EndLogic()
+            DecreaseIndent()
         End If
         If addVarGoTo Then
-            StartLogic()
+            IncreaseIndent()
             rowTableVars.AppendChild(CreateIndentCell())
             rowTableVars.AppendChild(CreateFirstHead(4, ResourceLookup.Strings.nLA(12052)))
             rowTableVars.AppendChild(CreateHead(RefLogic))
-            EndLogic()
+            DecreaseIndent()
         End If
-        StartLogic()
+        IncreaseIndent()
         For Each section As BO.Section In questionnaire.Sections
             rowTableVars.AppendChild(ExploreSection(section))
         Next
-        EndLogic()
+        DecreaseIndent()
         Return rowTableVars
     End Function
 
@@ -556,20 +556,20 @@ Public Class StudyXmlExporter
         rowTableVars.AppendChild(CreateIndentCell())
         rowTableVars.AppendChild(CreateFirstHead(4, section.Name))
         If section.HasVariables And withVariables And section.Variables.Count > 0 Then
-            StartLogic()
+            IncreaseIndent()
             rowTableVars.AppendChild(CreateIndentCell())
             rowTableVars.AppendChild(CreateFirstHead(5, ResourceLookup.Strings.nLA(12012)))
             rowTableVars.AppendChild(CreateHead(section.Variables))
-            EndLogic()
+            DecreaseIndent()
         End If
         If addVarGoTo Then
-            StartLogic()
+            IncreaseIndent()
             rowTableVars.AppendChild(CreateIndentCell())
             rowTableVars.AppendChild(CreateFirstHead(5, ResourceLookup.Strings.nLA(12052)))
             rowTableVars.AppendChild(CreateHead(Namelogic))
-            EndLogic()
+            DecreaseIndent()
         End If
-        ' ExploreSectionItems adds its own indent level, so no StartLogic is needed here.
+        ' ExploreSectionItems adds its own indent level, so no IncreaseIndent is needed here.
         rowTableVars.AppendChild(ExploreSectionItems(section.SectionItems))
         If addVarIdTypeLengthLabelVvNMno Then
             pageBreakAttr.Value = ResourceLookup.Strings.nLA(12078)
@@ -585,7 +585,7 @@ Public Class StudyXmlExporter
     ''' </summary>
     Private Shared Function ExploreSectionItems(ByVal sectionItems As List(Of BO.SectionItem)) As System.Xml.XmlElement
         Dim rowTableVars As System.Xml.XmlElement = doc.CreateElement(ResourceLookup.Strings.nLA(11558))
-        StartLogic()
+        IncreaseIndent()
         For Each sectionItem As BO.SectionItem In sectionItems
             ' The three tests cannot overlap because they compare exact runtime types. An item of
             ' any other type is skipped without output.
@@ -593,7 +593,7 @@ Public Class StudyXmlExporter
             If sectionItem.GetType().Equals(GetType(BO.Question)) Then rowTableVars.AppendChild(ExploreQuestion(DirectCast(sectionItem, BO.Question)))
             If sectionItem.GetType().Equals(GetType(BO.CheckPoint)) Then rowTableVars.AppendChild(ExploreCheckpoint(DirectCast(sectionItem, BO.CheckPoint)))
         Next
-        EndLogic()
+        DecreaseIndent()
         Return rowTableVars
     End Function
 
@@ -616,7 +616,7 @@ Public Class StudyXmlExporter
         End If
         ' The text is HTML-encoded here, and InnerText escapes it again on output. For example,
         ' "a&b" is stored as "a&amp;b" and serialized as "a&amp;amp;b".
-        textCell.InnerText = String.Format(ResourceLookup.Strings.nLA(12138), information.Number, CreateWarning(information.MainText))
+        textCell.InnerText = String.Format(ResourceLookup.Strings.nLA(12138), information.Number, EncodeHtml(information.MainText))
         rowTableVars.AppendChild(textCell)
         rowTableVars.AppendChild(emptyCell)
         Return rowTableVars
@@ -636,7 +636,7 @@ Public Class StudyXmlExporter
             pathCell.AppendChild(CreateTextNode(GetItemPath(question)))
             rowTableVars.AppendChild(pathCell)
         End If
-        textCell.InnerText = String.Format(ResourceLookup.Strings.nLA(12158), question.Number, CreateWarning(question.GroupText), CreateWarning(question.MainText))
+        textCell.InnerText = String.Format(ResourceLookup.Strings.nLA(12158), question.Number, EncodeHtml(question.GroupText), EncodeHtml(question.MainText))
         rowTableVars.AppendChild(textCell)
         ' And binds tighter than AndAlso, so Trim runs only when VariableName is non-empty.
         ' ScreenTemplate.ToLower() is always evaluated, so ScreenTemplate must not be Nothing.
@@ -675,7 +675,7 @@ Public Class StudyXmlExporter
             pathCell.AppendChild(CreateTextNode(GetItemPath(checkpoint)))
             rowTableVars.AppendChild(pathCell)
         End If
-        textCell.InnerText = String.Format(ResourceLookup.Strings.nLA(12138), checkpoint.Number, CreateWarning(checkpoint.MainText))
+        textCell.InnerText = String.Format(ResourceLookup.Strings.nLA(12138), checkpoint.Number, EncodeHtml(checkpoint.MainText))
         rowTableVars.AppendChild(textCell)
         ' The condition is shown trimmed and with every nLA(12202) occurrence removed. A condition
         ' that is empty after this is left out. AndAlso keeps Replace from running when Condition
@@ -703,7 +703,7 @@ Public Class StudyXmlExporter
     Private Shared Function ExploreVariable(ByVal question As BO.Question) As System.Xml.XmlElement
         Dim rowTableVars As System.Xml.XmlElement = doc.CreateElement(ResourceLookup.Strings.nLA(11558))
         Dim legalValTable As BO.LegalValuesTable
-        StartLogic()
+        IncreaseIndent()
         Select Case question.ScreenTemplate
             Case ResourceLookup.Strings.nLA(12246)
                 rowTableVars.AppendChild(CreateIndentCell())
@@ -773,7 +773,7 @@ Public Class StudyXmlExporter
                     Dim optionValue As System.Xml.XmlAttribute = doc.CreateAttribute(ResourceLookup.Strings.nLA(12688))
                     ' The first option carries the encoded table name, ahead of the real values.
                     optionValue.Value = ResourceLookup.Strings.nLA(12702)
-                    optionNode.InnerText = CreateWarning(legalValTable.Name)
+                    optionNode.InnerText = EncodeHtml(legalValTable.Name)
                     optionNode.Attributes.Append(optionValue)
                     selectNode.AppendChild(optionNode)
                     ' Options keep the table's own order, unlike the appendix, which sorts by
@@ -784,9 +784,9 @@ Public Class StudyXmlExporter
                             optionValue = doc.CreateAttribute(ResourceLookup.Strings.nLA(12688))
                             optionValue.Value = legalValue.Value.ToString()
                             If addVarInstructions Then
-                                optionNode.InnerText = CreateWarning(String.Format(ResourceLookup.Strings.nLA(12710), legalValue.Text, legalValue.Value.ToString()))
+                                optionNode.InnerText = EncodeHtml(String.Format(ResourceLookup.Strings.nLA(12710), legalValue.Text, legalValue.Value.ToString()))
                             Else
-                                optionNode.InnerText = CreateWarning(legalValue.Text)
+                                optionNode.InnerText = EncodeHtml(legalValue.Text)
                             End If
                             optionNode.Attributes.Append(optionValue)
                             selectNode.AppendChild(optionNode)
@@ -806,7 +806,7 @@ Public Class StudyXmlExporter
                         If addVarLegalValues OrElse Not legalValue.Hidden Then
                             Dim labelCell As System.Xml.XmlElement = doc.CreateElement(ResourceLookup.Strings.nLA(11558))
                             Dim emptyCell As System.Xml.XmlElement = doc.CreateElement(ResourceLookup.Strings.nLA(11616))
-                            labelCell.InnerText = CreateWarning(legalValue.Text)
+                            labelCell.InnerText = EncodeHtml(legalValue.Text)
                             rowTableVars.AppendChild(CreateIndentCell())
                             ' This template uses ShortName as the cell value. The next list
                             ' template instead uses Value and puts the table name in the title.
@@ -827,11 +827,11 @@ Public Class StudyXmlExporter
                         If addVarLegalValues OrElse Not legalValue.Hidden Then
                             Dim labelCell As System.Xml.XmlElement = doc.CreateElement(ResourceLookup.Strings.nLA(11558))
                             Dim emptyCell As System.Xml.XmlElement = doc.CreateElement(ResourceLookup.Strings.nLA(11616))
-                            labelCell.InnerText = CreateWarning(legalValue.Text)
+                            labelCell.InnerText = EncodeHtml(legalValue.Text)
                             rowTableVars.AppendChild(CreateIndentCell())
                             ' Value becomes the code and the encoded table name becomes the title
                             ' attribute.
-                            rowTableVars.AppendChild(CreateCell(ResourceLookup.Strings.nLA(12732), "", CreateWarning(legalValTable.Name), legalValue.Value.ToString(), ""))
+                            rowTableVars.AppendChild(CreateCell(ResourceLookup.Strings.nLA(12732), "", EncodeHtml(legalValTable.Name), legalValue.Value.ToString(), ""))
                             rowTableVars.AppendChild(labelCell)
                             If addVarInstructions Then rowTableVars.AppendChild(CreateTextNode(ResourceLookup.Strings.nLA(12746) & legalValue.Value.ToString()))
                             rowTableVars.AppendChild(emptyCell)
@@ -845,7 +845,7 @@ Public Class StudyXmlExporter
                 rowTableVars.AppendChild(CreateIndentCell())
                 rowTableVars.AppendChild(NewParagraph())
         End Select
-        EndLogic()
+        DecreaseIndent()
         Return rowTableVars
     End Function
 #End Region
@@ -883,14 +883,14 @@ Public Class StudyXmlExporter
     End Function
 
     ''' <summary>
-    ''' Each call deepens indentation by one unit and must be paired with EndLogic in the same
+    ''' Each call deepens indentation by one unit and must be paired with DecreaseIndent in the same
     ''' method. CreateIndentCell copies the depth at the moment it is called, so the order of calls
     ''' sets each cell's depth.
     ''' </summary>
-    Private Shared Sub StartLogic()
+    Private Shared Sub IncreaseIndent()
         TAB.Append(ResourceLookup.Strings.nLA(12816))
     End Sub
-    Private Shared Sub EndLogic()
+    Private Shared Sub DecreaseIndent()
         RemoveLastChars(TAB, ResourceLookup.Strings.nLA(12816).Length)
     End Sub
 
@@ -901,8 +901,8 @@ Public Class StudyXmlExporter
     End Function
 
     ''' <summary>
-    ''' Clamps at zero, so an EndLogic with no matching StartLogic empties the buffer instead of
-    ''' throwing. With a 4-character unit, length 8 becomes 4 and length 3 becomes 0.
+    ''' Clamps at zero, so a DecreaseIndent with no matching IncreaseIndent empties the buffer
+    ''' instead of throwing. With a 4-character unit, length 8 becomes 4 and length 3 becomes 0.
     ''' </summary>
     Private Shared Sub RemoveLastChars(ByRef SB As System.Text.StringBuilder, ByVal number As Integer)
         If SB.Length > number Then
@@ -934,7 +934,7 @@ Public Class StudyXmlExporter
     ''' <summary>
     ''' Only HTML-encodes the text; Nothing passes through as Nothing.
     ''' </summary>
-    Private Shared Function CreateWarning(ByVal text As String) As String
+    Private Shared Function EncodeHtml(ByVal text As String) As String
         Return System.Web.HttpUtility.HtmlEncode(text)
     End Function
 
@@ -952,7 +952,7 @@ Public Class StudyXmlExporter
         Dim level As Integer = 7 - status
         fontSize.Value = level.ToString()
         font.Attributes.Append(fontSize)
-        secHead.InnerText = CreateWarning(text)
+        secHead.InnerText = EncodeHtml(text)
         font.AppendChild(secHead)
         cellFirstRow.AppendChild(font)
         cellFirstRow.AppendChild(emptyFirst)
@@ -970,7 +970,7 @@ Public Class StudyXmlExporter
         Dim attr As System.Xml.XmlAttribute = doc.CreateAttribute(ResourceLookup.Strings.nLA(12894))
         attr.Value = ResourceLookup.Strings.nLA(12908)
         node.Attributes.Append(attr)
-        textNode.InnerText = CreateWarning(text)
+        textNode.InnerText = EncodeHtml(text)
         node.AppendChild(textNode)
         Return node
     End Function
