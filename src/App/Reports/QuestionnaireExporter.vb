@@ -505,13 +505,13 @@ Public Class QuestionnaireExporter
 
     End Sub
 
-    Private Sub CheckVariable(ByVal pQuestionnarieVariableList As List(Of BO.Variable), ByRef pCurrentVarCol As Dictionary(Of String, ReportRow))
+    Private Sub CheckVariable(ByVal pVariableList As List(Of BO.Variable), ByRef pCurrentVarCol As Dictionary(Of String, ReportRow))
         Dim lQuestion As BO.Question
 
         Dim lQuestionnaireSetName As String = ""
         Dim lQuestionnaireName As String = ""
         Dim lSectionName As String = ""
-        For Each lVariable As BO.Variable In pQuestionnarieVariableList
+        For Each lVariable As BO.Variable In pVariableList
             ' Variables are reported as questions through ToQuestion, and one that gives Nothing
             ' is skipped.
             lQuestion = lVariable.ToQuestion
@@ -713,10 +713,10 @@ Public Class QuestionnaireExporter
         For Each lQuestionnaireSet As BO.QuestionnaireSet In BO.ContextClass.Study.QuestionnarieSets
             CheckVariable(lQuestionnaireSet.Variables, lQWSheetTextCol)
 
-            For Each lQuestionnary As BO.Questionnaire In lQuestionnaireSet.Questionnaires
-                CheckVariable(lQuestionnary.Variables, lQWSheetTextCol)
+            For Each lQuestionnaire As BO.Questionnaire In lQuestionnaireSet.Questionnaires
+                CheckVariable(lQuestionnaire.Variables, lQWSheetTextCol)
 
-                For Each lSection As BO.Section In lQuestionnary.Sections
+                For Each lSection As BO.Section In lQuestionnaire.Sections
 
                     CheckVariable(lSection.Variables, lQWSheetTextCol)
 
@@ -838,9 +838,9 @@ Public Class QuestionnaireExporter
 
         For Each lQuestionnaireSet As BO.QuestionnaireSet In BO.ContextClass.Study.QuestionnarieSets
 
-            For Each lQuestionnary As BO.Questionnaire In lQuestionnaireSet.Questionnaires
+            For Each lQuestionnaire As BO.Questionnaire In lQuestionnaireSet.Questionnaires
 
-                For Each lSection As BO.Section In lQuestionnary.Sections
+                For Each lSection As BO.Section In lQuestionnaire.Sections
 
                     For Each lSectionItem In lSection.SectionItems
 
