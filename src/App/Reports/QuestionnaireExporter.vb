@@ -200,7 +200,6 @@ Public Class QuestionnaireExporter
     Private Function InsertTextLine(ByVal pQuestion As BO.Question, ByRef pVarCol As Dictionary(Of String, ReportRow), ByVal pDataTableName As String, ByVal pQuestionnaireSetName As String, ByVal pQuestionnaireName As String, ByVal pSectionName As String) As Boolean
         Dim lIsComboBox As Boolean
         Dim lCurrentVarName As String
-        Dim lItemCol As Boolean
         Dim lNewItem As ReportRow
 
         lIsComboBox = pQuestion.ScreenTemplate.ToLower = ResourceLookup.Strings.nLA(3300).ToLower
@@ -219,9 +218,7 @@ Public Class QuestionnaireExporter
                     ' the value's ShortName.
                     lCurrentVarName = pQuestion.VariableName & lLVItem.ShortName
 
-                    lItemCol = pVarCol.ContainsKey(lCurrentVarName)
-
-                    If lItemCol Then
+                    If pVarCol.ContainsKey(lCurrentVarName) Then
                         SetQuestionText(pQuestion, pVarCol.Item(lCurrentVarName), pDataTableName, pQuestionnaireSetName, pQuestionnaireName, pSectionName)
                     Else
                         lNewItem = New ReportRow
